@@ -9,6 +9,11 @@ Public Enum enumActions
     ''' </summary>
     Unknown = -9999
 
+    ' The unset action, which SetupHSDevice replaces by the type's default.
+    Undefined = 0
+    None = 0
+    [Set] = 0
+
     ' Bus Actions
     Connect = -99001
     Disconnect = -99002

@@ -72,7 +72,7 @@ Partial Module branelorKNX
         Dim Results As New List(Of KNXGroupAddresPair)
         ' If no pair matches, the error is logged and the Integer result is Nothing, so callers
         ' receive 0.
-        Results = GroupAddressTable.FindAll(Function(c) c.DeviceRef = dvRef)
+        Results = GroupAddressTable.FindAll(Function(c) c.dvRef = dvRef)
         For Each item In Results
             If item.GroupAddress = GroupAddress Then
                 Return item.DPT

@@ -218,40 +218,40 @@ Partial Module branelorKNX
 
     Friend Sub EncodeAndSend(ByVal GroupAddress As String, ByVal Value As Integer, ByVal DPT As Integer)
         Select Case DPT
-            Case enumDataPointTypes.Switch_1_1, enumDataPointTypes.Bool_1_2, _
-                enumDataPointTypes.Enable_1_3, enumDataPointTypes.Ramp_1_4, _
+            Case enumDataPointTypes.Switch, enumDataPointTypes.Boolean, _
+                enumDataPointTypes.Enable, enumDataPointTypes.Ramp, _
                 1005, 1006, 1007, _
-                enumDataPointTypes.UpDown_1_8, enumDataPointTypes.OpenClose_1_9, _
-                enumDataPointTypes.AlarmReaction_1_17, enumDataPointTypes.TriggerCondition_1_18, _
-                enumDataPointTypes.ReadWriteReturn_1_19, enumDataPointTypes.ReadWriteResponse_1_22, enumDataPointTypes.ReadResponseClear_1_23, _
+                enumDataPointTypes.UpDown, enumDataPointTypes.OpenClose, _
+                enumDataPointTypes.Trigger, enumDataPointTypes.Occupancy, _
+                enumDataPointTypes.WindowDoor, enumDataPointTypes.SceneAB, enumDataPointTypes.ShutterBlinds, _
                 1100
                 ' Only the value -11001 sends true. Every other value, including 0 and 1, sends
                 ' false for all the DPT 1 types listed above.
                 KNXSendBoolean(GroupAddress, Value = -11001, 3)
 
-            Case enumDataPointTypes.Boolean_Control_2_1, enumDataPointTypes.Boolean_Control_Priority_2_2, _
-                 enumDataPointTypes.Boolean_Control_2_3, enumDataPointTypes.Boolean_Control_Priority_2_4, _
-                 enumDataPointTypes.Boolean_Control_2_5, enumDataPointTypes.Boolean_Control_Priority_2_6, _
-                 enumDataPointTypes.Boolean_Control_Priority_2_7
+            Case enumDataPointTypes.Switch_Control, enumDataPointTypes.Boolean_Control, _
+                 enumDataPointTypes.Enable_Control, enumDataPointTypes.Ramp_Control, _
+                 enumDataPointTypes.Alarm_Control, enumDataPointTypes.Binary_Control, _
+                 enumDataPointTypes.Step_Control
                 KNXSend2Bits(GroupAddress, EncodeControl(Value), 3)
 
-            Case enumDataPointTypes.Step_Up_Down_3_7, 3008
+            Case enumDataPointTypes.Dimming_Step, 3008
                 KNXSend4Bits(GroupAddress, EncodeStep(Value), 3)
 
-            Case enumDataPointTypes.Scaling_5_1
+            Case enumDataPointTypes.OneOctet_Scale100
                 ' This maps a percentage onto 0–255. For example, 50 becomes 127.5, which rounds
                 ' to even as 128. Above 100 the result wraps because IntegerToByte masks it: 101
                 ' becomes 258, which is sent as 2.
                 KNXSendByte(GroupAddress, IntegerToByte(Value / 100 * 255), 3)
 
-            Case enumDataPointTypes.PropDataType_5_4 'scaling 0 to 100%
+            Case enumDataPointTypes.OneOctet_Scale255 'scaling 0 to 100%
                 KNXSendByte(GroupAddress, IntegerToByte(Value), 3)
 
-            Case enumDataPointTypes.Angle_5_3 'scaling 0 to 360
+            Case enumDataPointTypes.OneOctet_Scale360 'scaling 0 to 360
                 ' This maps degrees onto 0–255. For example, 180 becomes 128 and 360 becomes 255.
                 KNXSendByte(GroupAddress, IntegerToByte(Value / 360 * 255), 3)
 
-            Case enumDataPointTypes.DecimalFactor_5_10, enumDataPointTypes.FractionUnsigned1_5_8
+            Case enumDataPointTypes.OneOctet_Unscaled, enumDataPointTypes.OneOctet_Tariff
                 ' The raw value is sent and only its low 8 bits survive, so 300 is sent as 44.
                 KNXSendByte(GroupAddress, IntegerToByte(Value), 3)
 
@@ -265,16 +265,16 @@ Partial Module branelorKNX
             Case 8001 To 8011
                 KNXSendDoubleByte(GroupAddress, IntegerToTwoBytes(Value), 3)
 
-            Case enumDataPointTypes.Value_2_Float_9_1, enumDataPointTypes.Value_2_Tempd_9_2, enumDataPointTypes.Value_2_Tempd_diff_9_3, enumDataPointTypes.Value_2_Grad_9_4, enumDataPointTypes.Value_2_Float_9_5, _
-                enumDataPointTypes.Value_2_Float_9_6, enumDataPointTypes.Preasure_Pa_9_7, enumDataPointTypes.Value_2_Float_9_8, enumDataPointTypes.Value_2_Float_9_20, _
-                enumDataPointTypes.Value_2_Float_9_21, enumDataPointTypes.Value_2_Float_9_22, enumDataPointTypes.Value_2_Float_9_23, enumDataPointTypes.Value_2_Float_9_24, enumDataPointTypes.Value_2_Float_9_25, _
-                enumDataPointTypes.Value_2_Float_9_26, enumDataPointTypes.Value_2_Float_9_27, enumDataPointTypes.Value_2_Float_9_28 'not an enumerated type, but all represented as bytes
+            Case enumDataPointTypes.TwoOctet_Value_Temp, enumDataPointTypes.TwoOctet_Value_TempD, enumDataPointTypes.TwoOctet_Value_TempA, enumDataPointTypes.TwoOctet_Value_Lux, enumDataPointTypes.TwoOctet_Value_WindSpeed, _
+                enumDataPointTypes.TwoOctet_Value_Pressure, enumDataPointTypes.TwoOctet_Value_Humidity, enumDataPointTypes.TwoOctet_Value_AirQuality, enumDataPointTypes.TwoOctet_Value_Volt, _
+                enumDataPointTypes.TwoOctet_Value_Current, enumDataPointTypes.TwoOctet_Value_PowerDensity, enumDataPointTypes.TwoOctet_Value_KelvinPercent, enumDataPointTypes.TwoOctet_Value_Power, enumDataPointTypes.TwoOctet_Value_VolumeFlow, _
+                enumDataPointTypes.TwoOctet_Value_Rain, enumDataPointTypes.TwoOctet_Value_TempF, enumDataPointTypes.TwoOctet_Value_WindSpeedKMH 'not an enumerated type, but all represented as bytes
                 KNXSendDoubleByte(GroupAddress, EncodeDecode.KNXMantissaEncode(Value), 3)
 
-            Case enumDataPointTypes.Value_4_Unsigned_12_1
+            Case enumDataPointTypes.FourOctet_Unsigned
                 KNXSendFourOctectUnsigned(GroupAddress, Value, 3)
 
-            Case enumDataPointTypes.Time_Of_Day_10_1
+            Case enumDataPointTypes.ThreeOctet_Time_Of_Day
                 ' Value is seconds since midnight. For example, 45296 gives 12 h, 34 min and 56 s.
                 ' A Value of 86400 or more gives 24 hours or more, and hours above 31 spill into
                 ' the day-of-week bits.
@@ -290,7 +290,7 @@ Partial Module branelorKNX
                 Dim KNXtime As Integer = (Sec << 16) + (MinSec << 8) + (DayOfWeek << 5) + HoursMinSec
                 KNXSendThreeOctet(GroupAddress, KNXtime, 3)
 
-            Case enumDataPointTypes.Date_11_1
+            Case enumDataPointTypes.ThreeOctet_Date
                 ' Value counts days from 1 January of year 1.
                 Dim MyDate As Date = DateAdd(DateInterval.Day, Value, New Date(1, 1, 1))
                 Dim KNXmonth As Integer = MyDate.Month
@@ -307,16 +307,16 @@ Partial Module branelorKNX
                 Dim KNXdate As Integer = (KNXyear << 16) + (KNXmonth << 8) + KNXday
                 KNXSendThreeOctet(GroupAddress, KNXdate, 3)
 
-            Case enumDataPointTypes.Value_4_cd_14_0 To enumDataPointTypes.Value_4_cd_14_79
+            Case enumDataPointTypes.FourOctet_Float_Value_Acceleration To enumDataPointTypes.FourOctet_Float_Value_Work
                 KNXSendFourOctectFloat(GroupAddress, CSng(Value), 3)
 
-            Case enumDataPointTypes.Building_Mode_20_2
+            Case enumDataPointTypes.OneOctet_Building_Mode
                 KNXSendByte(GroupAddress, EncodeBuildingMode(Value), 3)
 
-            Case enumDataPointTypes.Occupancy_Mode_20_3
+            Case enumDataPointTypes.OneOctet_Occupancy_Mode
                 KNXSendByte(GroupAddress, EncodeOccupancyMode(Value), 3)
 
-            Case enumDataPointTypes.HVAC_Control_20_102
+            Case enumDataPointTypes.OneOctet_HVAC_Mode
                 KNXSendByte(GroupAddress, EncodeHVACMode(Value), 3)
 
             Case Else

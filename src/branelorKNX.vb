@@ -8,6 +8,8 @@ Partial Module branelorKNX
     Friend _GroupAddressStructure As Byte
     Friend GAXMLDictionary As SortedDictionary(Of String, GAXML)
     Friend Const _DimStepValue As Integer = 1
+    ' The root device's subtype number, so its SubTypeDescription reads IFACE_NAME & " 999998".
+    Friend Const id As Integer = enumDataPointTypes.KNX_Root
 
     ''' <summary>
     ''' Because these are WithEvents, the Handles clauses rebind to whichever Timer instance is

@@ -370,12 +370,12 @@ Public Class plugin
 
             If dataType > 0 Then
                 Select Case dataType
-                    Case enumDataPointTypes.Binary_1_001_Switch, enumDataPointTypes.Binary_1_002_Boolean_Set,
-                     enumDataPointTypes.Binary_1_003_Enable, enumDataPointTypes.Binary_1_004_Ramp, enumDataPointTypes.Binary_1_005_Alarm,
-                     enumDataPointTypes.Binary_1_006_Binary_Value, enumDataPointTypes.Binary_1_007_Step, enumDataPointTypes.Binary_1_008_Up_Down,
-                     enumDataPointTypes.Binary_1_009_Open_Close, enumDataPointTypes.Binary_1_017_TRIGGER,
-                     enumDataPointTypes.Binary_1_018_OCC, enumDataPointTypes.Binary_1_019_Window_Door, enumDataPointTypes.Binary_1_022_Scene_Control,
-                     enumDataPointTypes.Binary_1_023_ON_OFF_Action, enumDataPointTypes.Binary_1_100_DayNight
+                    Case enumDataPointTypes.Switch, enumDataPointTypes.Boolean,
+                     enumDataPointTypes.Enable, enumDataPointTypes.Ramp, enumDataPointTypes.Alarm,
+                     enumDataPointTypes.Binary, enumDataPointTypes.Step, enumDataPointTypes.UpDown,
+                     enumDataPointTypes.OpenClose, enumDataPointTypes.Trigger,
+                     enumDataPointTypes.Occupancy, enumDataPointTypes.WindowDoor, enumDataPointTypes.SceneAB,
+                     enumDataPointTypes.ShutterBlinds, enumDataPointTypes.HeatCool
                         If ControlValue = -11002 OrElse ControlValue = -11001 Then
                             branelorKNX.EncodeAndSend(DC, ControlValue, dpt)
                             Return
@@ -391,9 +391,9 @@ Public Class plugin
                             branelorKNX.EncodeAndSend(DC, dv, dpt)
                             Return
                         End If
-                    Case enumDataPointTypes.Binary_2_001_Switch_Control, enumDataPointTypes.Binary_2_002_Boolean_Control, enumDataPointTypes.Binary_2_003_Enable_Control,
-                         enumDataPointTypes.Binary_2_004_Ramp_Control, enumDataPointTypes.Binary_2_005_Alarm_Control, enumDataPointTypes.Binary_2_006_Binary_Value_Control,
-                         enumDataPointTypes.Binary_2_007_Step_Control
+                    Case enumDataPointTypes.Switch_Control, enumDataPointTypes.Boolean_Control, enumDataPointTypes.Enable_Control,
+                         enumDataPointTypes.Ramp_Control, enumDataPointTypes.Alarm_Control, enumDataPointTypes.Binary_Control,
+                         enumDataPointTypes.Step_Control
                         If ControlValue >= -21002 AndAlso ControlValue <= -21004 Then
                             Dim NewVal As Integer
                             If ControlValue = -21001 Then
@@ -412,18 +412,18 @@ Public Class plugin
                             Return
                         End If
 
-                    Case enumDataPointTypes.DPT_3007, enumDataPointTypes.DPT_3008
+                    Case enumDataPointTypes.Dimming_Step, enumDataPointTypes.Blinds_Step
                         If ControlValue >= -34007 AndAlso ControlValue <= -33000 Then
                             branelorKNX.EncodeAndSend(DC, ControlValue, dpt)
                             Return
                         End If
 
-                    Case enumDataPointTypes.Five_Bit_Unsigend_20_002_Scaling
+                    Case enumDataPointTypes.OneOctet_Building_Mode
                         If ControlValue = -44001 OrElse ControlValue = -44002 OrElse ControlValue = -44003 Then
                             branelorKNX.EncodeAndSend(DC, ControlValue, dpt)
                             Return
                         End If
-                    Case enumDataPointTypes.Eight_Bit_Unsigend_20_003_Scaling
+                    Case enumDataPointTypes.OneOctet_Occupancy_Mode
                         If ControlValue = -45001 OrElse ControlValue = -45002 OrElse ControlValue = -45003 Then
                             branelorKNX.EncodeAndSend(DC, ControlValue, dpt)
                             Return
@@ -433,7 +433,7 @@ Public Class plugin
                     ' -43001 and -43002 step down or up from the current value, and other codes
                     ' are sent as given. The result is clamped to -43007..-43003. For example,
                     ' current -43003 with -43002 gives -43002, which is clamped back to -43003.
-                    Case enumDataPointTypes.Eight_Bit_Unsigend_20_102_status
+                    Case enumDataPointTypes.OneOctet_HVAC_Mode
                         If ControlValue = -43001 OrElse ControlValue = -43002 OrElse ControlValue = -43003 OrElse ControlValue = -43004 OrElse ControlValue = -43005 OrElse ControlValue = -43006 OrElse ControlValue = -43007 Then
                             Dim newvalue As Integer = -1
                             Dim currentValue As Integer = CInt(hs.GetPropertyByRef(CC.TargetRef, EProperty.Value))
@@ -453,25 +453,25 @@ Public Class plugin
                         End If
 
 
-                    Case enumDataPointTypes.HVAC_5_001, enumDataPointTypes.HVAC_5_003_VALVE, enumDataPointTypes.HVAC_5_004_HCRH, enumDataPointTypes.HVAC_5_010_3_Byte
+                    Case enumDataPointTypes.OneOctet_Scale100, enumDataPointTypes.OneOctet_Scale360, enumDataPointTypes.OneOctet_Scale255, enumDataPointTypes.OneOctet_Unscaled
                         branelorKNX.EncodeAndSend(DC, CC.ControlValue, dpt)
                         Return
-                    Case enumDataPointTypes.HVAC_6_001_Percent_8_bit, enumDataPointTypes.HVAC_6_020_Status_with_Mode
+                    Case enumDataPointTypes.OneOctet_Signed_Percent, enumDataPointTypes.OneOctet_StatusWithMode
                         branelorKNX.EncodeAndSend(DC, CC.ControlValue, dpt)
                         Return
-                    Case enumDataPointTypes.HVAC_7_001_2_Byte_Unsigned_Value
-                        branelorKNX.EncodeAndSend(DC, CC.ControlValue, dpt)
-                        Return
-
-                    Case enumDataPointTypes.HVAC_8_001_Step
+                    Case enumDataPointTypes.TwoOctet_Unsigned
                         branelorKNX.EncodeAndSend(DC, CC.ControlValue, dpt)
                         Return
 
-                    Case enumDataPointTypes.HVAC_12_001_4_Byte_Unsigned_Value
+                    Case enumDataPointTypes.TwoOctet_Signed
                         branelorKNX.EncodeAndSend(DC, CC.ControlValue, dpt)
                         Return
 
-                    Case enumDataPointTypes.DPT_13
+                    Case enumDataPointTypes.FourOctet_Unsigned
+                        branelorKNX.EncodeAndSend(DC, CC.ControlValue, dpt)
+                        Return
+
+                    Case enumDataPointTypes.FourOctet_Signed
                         branelorKNX.EncodeAndSend(DC, CC.ControlValue, dpt)
                         Return
 

@@ -21,7 +21,7 @@ Partial Module utils
     ''' so the paths built from it add slash themselves.
     ''' </summary>
     Public gEXEPath As String = IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory)
-    Public INIFILE As String = IFACE_NAME & ".ini"
+    Public IniFileName As String = IFACE_NAME & ".ini"
 
     Public Structure knxMML
         Public GroupName As String
