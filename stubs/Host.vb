@@ -17,7 +17,6 @@ Namespace HomeSeer.PluginSdk
         Private ReadOnly _store As String = Path.Combine(ConfigFolder, "devices.json")
         Private ReadOnly _json As New JsonSerializerSettings With {.TypeNameHandling = TypeNameHandling.Auto}
         Private _devices As New SortedDictionary(Of Integer, HsFeature)
-        Public ReadOnly FeaturePages As New List(Of String)
 
         Public Sub New()
             Directory.CreateDirectory(ConfigFolder)
@@ -61,7 +60,7 @@ Namespace HomeSeer.PluginSdk
         End Sub
 
         Public Sub RegisterFeaturePage(pluginId As String, pageFilename As String, linkText As String) Implements IHsController.RegisterFeaturePage
-            FeaturePages.Add(pluginId & "/" & pageFilename & " (" & linkText & ")")
+            Console.WriteLine("Page registered: " & pluginId & "/" & pageFilename & " (" & linkText & ")")
         End Sub
 
         Private Function IniPath(fileName As String) As String
