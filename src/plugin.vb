@@ -243,7 +243,7 @@ Public Class plugin
 
                 ' The poll button is looked up by its target value -99003, the same value
                 ' SetIOMultiOne treats as a poll request.
-                Dim sCC = hs.GetStatusControlForValue(Ref, -99003)
+                Dim sCC = hs.GetStatusControlForValue(fRef, -99003)
                 If pollFound Then
                     If sCC Is Nothing Then
                         Dim sc As New StatusControl(EControlType.Button)
