@@ -20,21 +20,21 @@ Public Class ControlTests
     <Fact>
     Sub SwitchSendsOnOffAndToggles()
         Dim output = Press({"1/1/1 Control"}, "control {f} -11001", "control {f} -11002", "knx 1/1/1 00", "control {f} -11003", "knx 1/1/1 01", "control {f} -11003")
-        Assert.Contains("KNX write 1/1/1 01" & vbLf & "KNX write 1/1/1 00" & vbLf & "KNX write 1/1/1 01" & vbLf & "KNX write 1/1/1 00", output.Replace(vbCr, ""))
+        Assert.Contains("1/1/1 01 | 1/1/1 00 | 1/1/1 01 | 1/1/1 00", Writes(output))
     End Sub
 
     <Fact>
     Sub SwitchControlButtonsSendWhatTheirLabelsSay()
         Dim output = PressLabels(Press({"1/2/1 Control"}), "Control_On", "Control_Off")
-        Assert.Contains("KNX write 1/2/1 03" & vbLf & "KNX write 1/2/1 02", output.Replace(vbCr, ""))
+        Assert.Contains("1/2/1 03 | 1/2/1 02", Writes(output))
         output = Run("knx 1/2/1 02", "control " & f & " -21003", "knx 1/2/1 03", "control " & f & " -21003")
-        Assert.Contains("KNX write 1/2/1 03" & vbLf & "KNX write 1/2/1 02", output.Replace(vbCr, ""))
+        Assert.Contains("1/2/1 03 | 1/2/1 02", Writes(output))
     End Sub
 
     <Fact>
     Sub StepButtonsSendTheirStepCodes()
         Dim output = PressLabels(Press({"1/3/1 Control"}), "Step \+ 3", "Step - 2")
-        Assert.Contains("KNX write 1/3/1 0B" & vbLf & "KNX write 1/3/1 02", output.Replace(vbCr, ""))
+        Assert.Contains("1/3/1 0B | 1/3/1 02", Writes(output))
     End Sub
 
     <Fact>
@@ -69,7 +69,7 @@ Public Class ControlTests
         Assert.Contains("KNX write 1/20/2 02", PressLabels(Press({"1/20/2 Control"}), "Protection"))
         Assert.Contains("KNX write 1/20/3 01", PressLabels(Press({"1/20/3 Control"}), "Standby"))
         Dim output = PressLabels(Press({"1/20/102 Control"}), "Comfort", "Building Protection", "Next")
-        Assert.Contains("KNX write 1/20/102 01" & vbLf & "KNX write 1/20/102 04" & vbLf & "KNX write 1/20/102 00", output.Replace(vbCr, ""))
+        Assert.Contains("1/20/102 01 | 1/20/102 04 | 1/20/102 00", Writes(output))
     End Sub
 
     <Fact>
@@ -81,7 +81,7 @@ Public Class ControlTests
     <Fact>
     Sub SceneActivateAndLearn()
         Dim output = Press({"1/17/1 Control"}, "control {f} 5", "control {f} -5")
-        Assert.Contains("KNX write 1/17/1 04" & vbLf & "KNX write 1/17/1 84", output.Replace(vbCr, ""))
+        Assert.Contains("1/17/1 04 | 1/17/1 84", Writes(output))
         Assert.Contains("KNX write 1/18/1 3F", Press({"1/18/1 Control"}, "control {f} 64"))
     End Sub
 

@@ -66,6 +66,11 @@ Module Harness
         Return output.Split({vbCrLf, vbLf}, StringSplitOptions.None).Last(Function(l) l.StartsWith(ref & " "))
     End Function
 
+    ''' <summary>The telegrams written to the bus, "address bytes" each, joined by " | ".</summary>
+    Function Writes(output As String) As String
+        Return String.Join(" | ", output.Split({vbCrLf, vbLf}, StringSplitOptions.None).Where(Function(l) l.StartsWith("KNX write ")).Select(Function(l) l.Substring(10)))
+    End Function
+
     Private Class Script
         Inherits TextReader
         Private ReadOnly _steps As Queue(Of Object)
