@@ -645,8 +645,8 @@ Partial Module branelorKNX
                         ' The Control types add buttons only, never status graphics, and use the
                         ' -2100x values instead of the -1100x values that the status types share.
                         If iHS3Upgrade = 2 OrElse iHS3Upgrade = 0 AndAlso AP.Action >= 0 Then
-                            AddVSPairs(dRef, False, -21002, "Control_On", 2, 1, EControlType.Button, -1, EControlUse.On)
-                            AddVSPairs(dRef, False, -21001, "Control_Off", 2, 2, EControlType.Button, -1, EControlUse.Off)
+                            AddVSPairs(dRef, False, -21001, "Control_On", 2, 1, EControlType.Button, -1, EControlUse.On)
+                            AddVSPairs(dRef, False, -21002, "Control_Off", 2, 2, EControlType.Button, -1, EControlUse.Off)
                             AddVSPairs(dRef, False, -21003, "Control_Toggle", 2, 3, EControlType.Button, -1, EControlUse.Off)
                         End If
                         If AP.Action = enumActions.Undefined Then AP.Action = AP.DPT
@@ -1189,9 +1189,9 @@ Partial Module branelorKNX
                             ' The label is the enum member name with its prefix removed, so
                             ' BuildingMode_InUse becomes "InUse". Renaming the member changes the
                             ' button text.
-                            AddVSPairs(dRef, False, -43001, enumActions.BuildingMode_InUse.ToString.Replace("BuildingMode_", ""), 1, 1, EControlType.Button, -1, EControlUse.NotSpecified)
-                            AddVSPairs(dRef, False, -43002, enumActions.BuildingMode_NotUsed.ToString.Replace("BuildingMode_", ""), 1, 2, EControlType.Button, -1, EControlUse.NotSpecified)
-                            AddVSPairs(dRef, True, -43003, enumActions.BuildingMode_Protection.ToString.Replace("BuildingMode_", ""), 2, 1, EControlType.Button, -1, EControlUse.NotSpecified)
+                            AddVSPairs(dRef, False, -44001, enumActions.BuildingMode_InUse.ToString.Replace("BuildingMode_", ""), 1, 1, EControlType.Button, -1, EControlUse.NotSpecified)
+                            AddVSPairs(dRef, False, -44002, enumActions.BuildingMode_NotUsed.ToString.Replace("BuildingMode_", ""), 1, 2, EControlType.Button, -1, EControlUse.NotSpecified)
+                            AddVSPairs(dRef, True, -44003, enumActions.BuildingMode_Protection.ToString.Replace("BuildingMode_", ""), 2, 1, EControlType.Button, -1, EControlUse.NotSpecified)
                         End If
                         ' Exit Select keeps a negative Action. Any other value, including a
                         ' positive one the caller set, is replaced by the DPT. The subtype is
@@ -1212,9 +1212,9 @@ Partial Module branelorKNX
                             hs.AddStatusGraphicToFeature(dRef, sgba)
                         End If
                         If iHS3Upgrade = 2 OrElse iHS3Upgrade = 0 AndAlso AP.Action >= 0 Then
-                            AddVSPairs(dRef, False, -43001, enumActions.OccupancyMode_Occupied.ToString.Replace("OccupancyMode_", ""), 1, 1, EControlType.Button, -1, EControlUse.NotSpecified)
-                            AddVSPairs(dRef, False, -43002, enumActions.OccupancyMode_Standby.ToString.Replace("OccupancyMode_", ""), 1, 2, EControlType.Button, -1, EControlUse.NotSpecified)
-                            AddVSPairs(dRef, True, -43003, enumActions.OccupancyMode_NotOccupied.ToString.Replace("OccupancyMode_", ""), 2, 1, EControlType.Button, -1, EControlUse.NotSpecified)
+                            AddVSPairs(dRef, False, -45001, enumActions.OccupancyMode_Occupied.ToString.Replace("OccupancyMode_", ""), 1, 1, EControlType.Button, -1, EControlUse.NotSpecified)
+                            AddVSPairs(dRef, False, -45002, enumActions.OccupancyMode_Standby.ToString.Replace("OccupancyMode_", ""), 1, 2, EControlType.Button, -1, EControlUse.NotSpecified)
+                            AddVSPairs(dRef, True, -45003, enumActions.OccupancyMode_NotOccupied.ToString.Replace("OccupancyMode_", ""), 2, 1, EControlType.Button, -1, EControlUse.NotSpecified)
                         End If
                         ' This follows the same rule as building mode: a negative Action is kept
                         ' and anything else becomes the DPT.

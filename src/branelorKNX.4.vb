@@ -285,8 +285,8 @@ Partial Module branelorKNX
         For s As Integer = enumActions.Step_Decrease_1 To enumActions.Step_Decrease_7 Step -1
             Dim sc As New StatusControl(EControlType.TextSelectList)
             sc.IsRange = False
-            ' The target is the negated enum value, and the label uses -33000 - s.
-            sc.TargetValue = -s
+            ' The label uses -33000 - s, so a value of -33002 reads "Step - 2".
+            sc.TargetValue = s
             sc.Label = "Step - " & (-33000 - s).ToString
             sc.ControlUse = EControlUse.NotSpecified
             hs.AddStatusControlToFeature(featureRef, sc)

@@ -256,7 +256,7 @@ Partial Module branelorKNX
                 KNXSendByte(GroupAddress, IntegerToByte(Value), 3)
 
             Case 6001, 6010, 6020
-                KNXSendDoubleByte(GroupAddress, IntegerToTwoBytes(Value), 3)
+                KNXSendByte(GroupAddress, IntegerToByte(Value), 3)
 
             ' Both ends are inclusive, so DPTs 7001 through 7013 are covered.
             Case 7001 To 7013
@@ -375,9 +375,9 @@ Partial Module branelorKNX
 
     Private Function IntegerToTwoBytes(ByVal value As Integer) As Byte()
         Dim TwoByteArray(1) As Byte
-        ' The high byte comes first, so 1000 becomes {3, 232}. Only values from 0 to 65535 fit
-        ' into the two bytes.
-        TwoByteArray(0) = CType(value >> 8, Byte)
+        ' The high byte comes first, so 1000 becomes {3, 232}. A negative value goes as its two's
+        ' complement, so -5 becomes {255, 251}.
+        TwoByteArray(0) = CType((value >> 8) And 255, Byte)
         TwoByteArray(1) = CType(value And 255, Byte)
         Return TwoByteArray
     End Function

@@ -380,13 +380,13 @@ Public Class plugin
                             branelorKNX.EncodeAndSend(DC, ControlValue, dpt)
                             Return
                         ElseIf ControlValue = -11003 Then
-                            ' For a toggle, a current value of 0 or -11002 sends 1, and anything
-                            ' else sends 0.
+                            ' For a toggle, a current value of 0 or -11002 sends On, and anything
+                            ' else sends Off.
                             Dim dv = CInt(hs.GetPropertyByRef(device_ref, EProperty.Value))
                             If dv = 0 OrElse dv = -11002 Then
-                                dv = 1
+                                dv = enumActions.Binary_On
                             Else
-                                dv = 0
+                                dv = enumActions.Binary_Off
                             End If
                             branelorKNX.EncodeAndSend(DC, dv, dpt)
                             Return
@@ -394,18 +394,18 @@ Public Class plugin
                     Case enumDataPointTypes.Switch_Control, enumDataPointTypes.Boolean_Control, enumDataPointTypes.Enable_Control,
                          enumDataPointTypes.Ramp_Control, enumDataPointTypes.Alarm_Control, enumDataPointTypes.Binary_Control,
                          enumDataPointTypes.Step_Control
-                        If ControlValue >= -21002 AndAlso ControlValue <= -21004 Then
+                        If ControlValue <= -21001 AndAlso ControlValue >= -21003 Then
                             Dim NewVal As Integer
                             If ControlValue = -21001 Then
-                                NewVal = 1
+                                NewVal = enumActions.Control_On
                             ElseIf ControlValue = -21002 Then
-                                NewVal = 0
+                                NewVal = enumActions.Control_Off
                             ElseIf ControlValue = -21003 Then
                                 NewVal = CInt(hs.GetPropertyByRef(device_ref, EProperty.Value))
                                 If NewVal = 0 OrElse NewVal = -21002 Then
-                                    NewVal = 1
+                                    NewVal = enumActions.Control_On
                                 Else
-                                    NewVal = 0
+                                    NewVal = enumActions.Control_Off
                                 End If
                             End If
                             branelorKNX.EncodeAndSend(DC, NewVal, dpt)
@@ -501,10 +501,10 @@ Public Class plugin
                 DC = branelorKNX.FindDeviceGroupAddress(device_ref, CInt(dataType), False)
                 If Not DC = "" Then
                     Select Case dpt
-                        ' Text types send the value first and then the control label as text.
+                        ' Text types send the value first and then the text the user gave.
                         Case 4001, 4002, 16000, 16001
                             branelorKNX.EncodeAndSend(DC, ControlValue, dpt)
-                            branelorKNX.EncodeAndSendText(DC, CC.Label, dpt)
+                            branelorKNX.EncodeAndSendText(DC, CC.ControlString, dpt)
                             Return
                         Case 17001
                             ' Scene values 1..64 and -64..-1 are encoded with the flag True or
