@@ -45,9 +45,11 @@ Module Harness
 
     ''' <summary>
     ''' The devsave commands that give a feature these rows ("address", "address Control",
-    ''' "address Status poll"), one row more a save, as a user adds them on the page.
+    ''' "address Status poll"; or one string of them joined by "|"), one row more a save, as a user
+    ''' adds them on the page.
     ''' </summary>
     Function SaveRows(device As Integer, feature As Integer, ParamArray rows As String()) As String()
+        If rows.Length = 1 Then rows = rows(0).Split("|"c)
         Dim commands As New List(Of String)
         For last As Integer = Math.Min(1, rows.Length - 1) To rows.Length - 1
             Dim cmd = "devsave " & device
