@@ -139,6 +139,8 @@ Partial Module branelorKNX
     Friend Function DecodeSignedTwoOctetValue(RawValueMSB As Byte, RawValueLSB As Byte) As Integer
         Dim DecodedValue As Integer
         DecodedValue = (CInt(RawValueMSB) << 8) + RawValueLSB
+        ' Two's complement: 0xFF, 0xFB gives -5.
+        If DecodedValue > 32767 Then DecodedValue -= 65536
         Return DecodedValue
     End Function
 
@@ -322,14 +324,16 @@ Partial Module branelorKNX
     End Function
     Friend Function DecodeSceneValue(RawValue As Byte) As Integer
         Dim OffOn As Boolean = True
-        RawValue = RawValue + 1
-        If RawValue > 63 Then
+        ' Scenes are numbered from 1 here and from 0 on the bus; bit 7 marks a learn, which gives
+        ' the negative scene number, so 132 gives -5.
+        Dim Scene As Integer = RawValue + 1
+        If RawValue > 127 Then
             'Turn off
             OffOn = False
-            RawValue = -RawValue - 128
+            Scene = 128 - Scene
         End If
 
-        Return RawValue
+        Return Scene
     End Function
     Friend Function EncodeSceneValue(Scene As Integer, Activate As Boolean) As Byte
         ' A negative scene is treated as its magnitude.

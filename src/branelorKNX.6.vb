@@ -212,10 +212,8 @@ Partial Module branelorKNX
                             End If
 
                             Dim dtDate As DateTime = New DateTime(iYear, iMonth, iDayOfMonth)
-                            ' DateDiff subtracts the first date from the second, so this stores
-                            ' the negative number of days since 1 January of year 1, not a
-                            ' positive day count.
-                            DecodedValue = DateDiff(DateInterval.Day, dtDate, New DateTime(1, 1, 1))
+                            ' The number of days since 1 January of year 1, as EncodeAndSend takes it.
+                            DecodedValue = DateDiff(DateInterval.Day, New DateTime(1, 1, 1), dtDate)
                             ' The "d" format uses the current culture's short date pattern.
                             hs.UpdateFeatureValueStringByRef(oGA.dvRef, dtDate.ToString("d"))
 
