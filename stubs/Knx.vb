@@ -100,6 +100,8 @@ End Namespace
 Namespace Knx.Bus.Common.Configuration
 
     Public MustInherit Class ConnectorParameters
+        ''' <summary>How the connection reaches the bus, as the console shows it.</summary>
+        Public Property Description As String = "routing"
     End Class
 
     Public Class KnxIpRoutingConnectorParameters
@@ -107,12 +109,14 @@ Namespace Knx.Bus.Common.Configuration
         Public Sub New()
         End Sub
         Public Sub New(multicastAddress As String, individualAddress As String)
+            Description = "routing " & multicastAddress
         End Sub
     End Class
 
     Public Class KnxIpTunnelingConnectorParameters
         Inherits ConnectorParameters
         Public Sub New(ipAddress As String, port As Integer, useNat As Boolean)
+            Description = "tunnel " & ipAddress & ":" & port & If(useNat, " NAT", "")
         End Sub
     End Class
 
@@ -131,10 +135,14 @@ Namespace Knx.Falcon.Sdk
 
         Public ReadOnly Property IsConnected As Boolean
 
+        Private ReadOnly _parameters As Knx.Bus.Common.Configuration.ConnectorParameters
+
         Public Sub New(parameters As Knx.Bus.Common.Configuration.ConnectorParameters)
+            _parameters = parameters
         End Sub
 
         Public Sub Connect()
+            Console.WriteLine("KNX connect by " & _parameters.Description)
             SyncLock Attached
                 Attached.Add(Me)
             End SyncLock

@@ -110,7 +110,9 @@ Namespace HomeSeer.PluginSdk
                         Console.WriteLine("Refused: " & ex.Message)
                     End Try
                 Case "function"
-                    Console.WriteLine("Result: " & Convert.ToString(CallPublic("PluginFunction", words(1), words.Skip(2).Cast(Of Object).ToArray())))
+                    ' A whole number is handed on as an Integer, anything else as text.
+                    Dim parameters = words.Skip(2).Select(Function(w) If(IsNumeric(w) AndAlso Not w.Contains("."), CObj(CInt(w)), w)).ToArray()
+                    Console.WriteLine("Result: " & Convert.ToString(CallPublic("PluginFunction", words(1), parameters)))
                 Case "property"
                     If words.Length > 2 Then CallPublic("PluginPropertySet", words(1), rest(2))
                     Console.WriteLine(words(1) & " = " & Convert.ToString(CallPublic("PluginPropertyGet", words(1), Nothing)))
