@@ -56,13 +56,7 @@ Namespace Knx.Bus.Common.GroupValues
         Public Sub New(value As Boolean)
             Me.New(CByte(If(value, 1, 0)))
         End Sub
-        Public Sub New(value As TwoBit)
-            Me.New(value.Value)
-        End Sub
-        Public Sub New(value As FourBit)
-            Me.New(value.Value)
-        End Sub
-        Public Sub New(value As SixBit)
+        Public Sub New(value As SmallValue)
             Me.New(value.Value)
         End Sub
 
@@ -71,17 +65,25 @@ Namespace Knx.Bus.Common.GroupValues
         End Function
     End Class
 
-    Public Class TwoBit
+    ''' <summary>A value of a few bits, sent in one byte.</summary>
+    Public MustInherit Class SmallValue
         Public ReadOnly Property Value As Byte
+        Protected Sub New(value As Integer, bits As Integer)
+            Me.Value = CByte(value And ((1 << bits) - 1))
+        End Sub
+    End Class
+
+    Public Class TwoBit
+        Inherits SmallValue
         Public Sub New(value As Integer)
-            Me.Value = CByte(value And 3)
+            MyBase.New(value, 2)
         End Sub
     End Class
 
     Public Class FourBit
-        Public ReadOnly Property Value As Byte
+        Inherits SmallValue
         Public Sub New(value As Integer)
-            Me.Value = CByte(value And 15)
+            MyBase.New(value, 4)
         End Sub
         Public Shared Narrowing Operator CType(value As Integer) As FourBit
             Return New FourBit(value)
@@ -89,9 +91,9 @@ Namespace Knx.Bus.Common.GroupValues
     End Class
 
     Public Class SixBit
-        Public ReadOnly Property Value As Byte
+        Inherits SmallValue
         Public Sub New(value As Integer)
-            Me.Value = CByte(value And 63)
+            MyBase.New(value, 6)
         End Sub
     End Class
 
