@@ -23,7 +23,7 @@ Partial Module branelorKNX
         Dim selected As Integer = 0
         For Each ga In GAXMLDictionary
             If ga.Key = pair.GroupAddress Then selected = addresses.Count
-            addresses.Add(If(ga.Key = " ", "none", ga.Key & " " & ga.Value.Name & " - " & DPTtoTypeDisplay(ga.Value.DPT)))
+            addresses.Add(If(ga.Key = " ", "none", GroupAddressDisplay(ga.Key)))
         Next
         vg.AddView(New SelectListView("Gro" & sId, "Group Address", addresses, ESelectListType.DropDown, selected))
 
@@ -33,6 +33,13 @@ Partial Module branelorKNX
         vg.AddView(New InputView("Max" & sId, "Maximum", scale.Maximum, EInputType.Number))
         vg.AddView(New ToggleView("Del" & sId, "Delete", False))
         Return vg
+    End Function
+
+    ''' <summary>
+    ''' A group address of knx.xml as the pages show it: address, name and type.
+    ''' </summary>
+    Friend Function GroupAddressDisplay(ga As String) As String
+        Return ga & " " & GAXMLDictionary(ga).Name & " - " & DPTtoTypeDisplay(GAXMLDictionary(ga).DPT)
     End Function
 
     ''' <summary>
@@ -55,8 +62,9 @@ Partial Module branelorKNX
             Dim pair As New KNXGroupAddresPair
             pair.dvRef = featureRef
             pair.GroupAddress = colData("Gro" & sId)
-            pair.Name = GAXMLDictionary(pair.GroupAddress).Name
-            pair.DPT = DPTtoType(GAXMLDictionary(pair.GroupAddress).DPT)
+            Dim entry As GAXML = GAXMLDictionary(pair.GroupAddress)
+            pair.Name = entry.Name
+            pair.DPT = DPTtoType(entry.DPT)
             pair.PollMe = CBool(colData("Pol" & sId))
             Select Case CInt(colData("Act" & sId))
                 Case enumKNXActions.Control

@@ -36,7 +36,7 @@ Public Class web_config
         sb.Append(JuiDropdown("CreateDevice", colFeatures, 0, "Its group addresses are set on the device's config page"))
 
         For Each ga In GAXMLDictionary.Keys.Where(Function(k) k <> " ")
-            sb.Append(JuiCheckbox("GA" & ga, ga & " " & GAXMLDictionary(ga).Name & " - " & DPTtoTypeDisplay(GAXMLDictionary(ga).DPT), colPicked.Contains(ga), ""))
+            sb.Append(JuiCheckbox("GA" & ga, GroupAddressDisplay(ga), colPicked.Contains(ga), ""))
         Next
         sb.Append(JuiButton("CreateAllDevices", "Create a device for each group address picked", ""))
         sb.Append("</div>")

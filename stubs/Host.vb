@@ -190,15 +190,17 @@ Namespace HomeSeer.PluginSdk
         End Sub
 
         Public Function UpdateFeatureValueByRef(ref As Integer, value As Double) As Boolean Implements IHsController.UpdateFeatureValueByRef
-            If Find(ref) Is Nothing Then Return False
-            [Get](ref).Value = value
+            Dim d = Find(ref)
+            If d Is Nothing Then Return False
+            d.Value = value
             Save()
             Return True
         End Function
 
         Public Function UpdateFeatureValueStringByRef(ref As Integer, value As String) As Boolean Implements IHsController.UpdateFeatureValueStringByRef
-            If Find(ref) Is Nothing Then Return False
-            [Get](ref).StatusString = value
+            Dim d = Find(ref)
+            If d Is Nothing Then Return False
+            d.StatusString = value
             Save()
             Return True
         End Function
