@@ -104,7 +104,7 @@ Partial Module branelorKNX
             Dim sValue As String = hs.GetINISetting("SETTINGS", "Polling Frequency", "NONE", IniFileName)
             If sValue = "NONE" Then
                 hs.SaveINISetting("SETTINGS", "Polling Frequency", "60", IniFileName)
-                Return 0
+                Return 60
             Else
                 Return CInt(Val(sValue))
             End If
@@ -280,7 +280,7 @@ Partial Module branelorKNX
             Dim sValue As String = hs.GetINISetting("SETTINGS", sName, "NONE", IniFileName)
             If sValue = "NONE" Then
                 hs.SaveINISetting("SETTINGS", sName, "192.168.1.94", IniFileName)
-                Return CStr(False)
+                Return "192.168.1.94"
             Else
                 Return sValue
             End If
@@ -301,7 +301,7 @@ Partial Module branelorKNX
             Dim sValue As String = hs.GetINISetting("SETTINGS", sName, "NONE", IniFileName)
             If sValue = "NONE" Then
                 hs.SaveINISetting("SETTINGS", sName, "3671", IniFileName)
-                Return CStr(False)
+                Return "3671"
             Else
                 Return sValue
             End If
@@ -385,7 +385,7 @@ Partial Module branelorKNX
             Dim sValue As String = hs.GetINISetting("SETTINGS", sName, "NONE", IniFileName)
             If sValue = "NONE" Then
                 hs.SaveINISetting("SETTINGS", sName, "3", IniFileName)
-                Return 0
+                Return 3
             Else
                 ' CByte throws for non-numeric text or for values outside 0-255.
                 Return CByte(sValue)

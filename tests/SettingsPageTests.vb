@@ -20,6 +20,11 @@ Public Class SettingsPageTests
         Dim output = Run("function PagePreLoad branelorKNX_Config", "post branelorKNX_Config IPAddress=127.0.0.1", "post branelorKNX_Config KNXBusTunnel=checked&PollingFrequency=30&Location1=Garage",
                          "post branelorKNX_Config PollingFrequency=often")
         Assert.Contains("KNX connect by routing 224.0.23.12", output)
+        ' A setting read for the first time shows the default it stores.
+        Assert.Matches("name = ""IPAddress"" onChange=[^>]* value=""192.168.1.94""", output)
+        Assert.Matches("name = ""KNXPort"" onChange=[^>]* value=""3671""", output)
+        Assert.Matches("name = ""PollingFrequency"" onChange=[^>]* value=""60""", output)
+        Assert.Contains("checked='checked' id='GroupAddressStructure2'", output)
         Assert.Contains("IPAddress saved", output)
         Assert.Contains("PollingFrequency refused: ", output)
         Dim ini = File.ReadAllText(Path.Combine(Config, "branelorKNX.ini"))
