@@ -190,7 +190,7 @@ Partial Module branelorKNX
             End If
             Return EPollResponse.NotDefined
         End If
-        Return sngValue
+        Return EPollResponse.Ok
     End Function
 
     Friend Sub EncodeAndSendText(ByVal GroupAddress As String, ByVal Value As String, ByVal DPT As Integer)

@@ -96,7 +96,7 @@ Public Class BusTests
     Sub PollReadsThePolledPair()
         Dim r = Receive({"1/9/1 Status poll", "1/9/2 Status"}, "knx 1/9/1 0C1A", "control {root} -99002", "knx 1/9/1 8A24", "control {root} -99001",
                         "poll {0}", "devices", "poll {1}", "control {root} -99002", "poll {0}")
-        Assert.Contains("Poll: -30", r)
+        Assert.Contains("Poll: Ok", r)
         Assert.Contains("Poll: Ignore", r)
         Assert.Contains("Poll: ErrorContacting", r)
         Assert.Contains("Error branelorKNX: Error reading Group Address: 1/9/1", r)
