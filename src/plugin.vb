@@ -241,9 +241,9 @@ Public Class plugin
 
                 hs.UpdatePropertyByRef(fRef, EProperty.PlugExtraData, DeviceExtraData)
 
-                ' The poll button is looked up by its target value -99003, the same value
-                ' SetIOMultiOne treats as a poll request.
-                Dim sCC = hs.GetStatusControlForValue(fRef, -99003)
+                ' The poll button is the control whose own value (not a range) is -99003, the
+                ' value SetIOMultiOne treats as a poll request.
+                Dim sCC = hs.GetStatusControlsByRef(fRef).Find(Function(c) Not c.IsRange AndAlso c.TargetValue = -99003)
                 If pollFound Then
                     If sCC Is Nothing Then
                         Dim sc As New StatusControl(EControlType.Button)

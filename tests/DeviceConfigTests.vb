@@ -15,10 +15,12 @@ Public Class DeviceConfigTests
     <Fact>
     Sub SavingRowsStoresThePairsAndSetsUpTheFeature()
         Fresh()
-        Dim refs = MakeDevice(1)
+        Dim refs = MakeDevice(2)
         Dim f = refs(1)
-        Dim output = Run(SaveRows(refs(0), f, "1/1/1 Control", "1/9/1 Status poll"), "devices", "knx 1/9/1 0C1A", "devices")
+        Dim output = Run(SaveRows(refs(0), f, "1/1/1 Control", "1/9/1 Status poll"), SaveRows(refs(0), refs(2), "1/14/56 Control"), "devices", "knx 1/9/1 0C1A", "devices")
         Assert.Contains("Saved: True", output)
+        ' A number box whose range holds the Poll button's value is not taken for it.
+        Assert.Contains("controls=[TextBoxNumber", DeviceLine(output, refs(2)))
         Dim line = DeviceLine(output, f)
         Assert.Contains("value=21 status="""" type=""branelorKNX 1001;-9001"" controls=[", line)
         Assert.Contains("-11001=On, -11002=Off, -11003=Toggle", line)
