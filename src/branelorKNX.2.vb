@@ -40,7 +40,6 @@ Partial Module branelorKNX
             KNXSetupConnection()
 
             'Build lookup tables
-            GroupAddressTable = BuildGATable()
             DataPointTypeTable = BuildDPTList()
             ActionPairTable = BuildActionPairList()
 
@@ -64,13 +63,6 @@ Partial Module branelorKNX
                         Dim tmpList As New List(Of KNXGroupAddresPair)
                         'This code assumes that there is just one version of the group address list,
                         tmpList = HS3PEDGet(tmpPed, "izknxped")
-                        ' delete the common name so that there is a consistent element
-                        PEDAdd(tmpPed, PEDName, tmpList)
-
-                        tmpPed.RemoveNamed("izknxped")
-
-                        ' Save the new pedlist back to the device
-                        hs.UpdatePropertyByRef(dv, EProperty.PlugExtraData, tmpPed)
 
                         'Does this device have any existing properly defined status controls? (HS3 only)
                         Dim bHasProperControls As Boolean = (hs.GetStatusControlCountByRef(dv) > 0)
@@ -104,6 +96,14 @@ Partial Module branelorKNX
                         Catch ex As Exception
                             WriteLog("branelorKNX ERROR", "Exception in HS3 import of ref " & dv.ToString & " " & ex.Message, 4, False)
                         End Try
+                        ' delete the common name so that there is a consistent element; the pairs
+                        ' are stored once SetupHSDevice has given them their Action, Name and DPT
+                        PEDAdd(tmpPed, PEDName, tmpList)
+
+                        tmpPed.RemoveNamed("izknxped")
+
+                        ' Save the new pedlist back to the device
+                        hs.UpdatePropertyByRef(dv, EProperty.PlugExtraData, tmpPed)
 
                     Else
                         Dim ti As TypeInfo = hs.GetPropertyByRef(dv, EProperty.DeviceType)
@@ -119,6 +119,8 @@ Partial Module branelorKNX
                     ' Make sure that version 3 is set as the interface for this device. 
                     hs.UpdatePropertyByRef(dv, EProperty.Interface, IFACE_NAME)
                 Next
+                ' Built after the upgrade, so that the upgraded pairs are in it
+                GroupAddressTable = BuildGATable()
 
                 ' The current knx root device may have an outdated device reference. Update to the current version
                 ' See if we can find it based on the old name

@@ -52,8 +52,10 @@ Public Class StartTests
         host.UpdatePropertyByRef(oldRoot, EProperty.DeviceType, New TypeInfo With {.SubTypeDescription = "KNX Root Device"})
         Dim device = host.CreateDevice(DeviceFactory.CreateDevice("izKNX").WithName("Old light").PrepareForHs())
         Dim feature = host.CreateFeatureForDevice(FeatureFactory.CreateFeature("izKNX").WithName("Old light").PrepareForHsDevice(device))
+        host.AddStatusControlToFeature(feature, New Controls.StatusControl(Controls.EControlType.Button) With {.ControlUse = Controls.EControlUse.On, .TargetValue = 1, .Label = "On"})
         Dim oldPairs As New List(Of HSPI_izKNX.KNXGroupAddresPair) From {
-            New HSPI_izKNX.KNXGroupAddresPair With {.GroupAddress = "1/1/1", .Name = "Kitchen light", .dvRef = feature, .DPT = 1001}}
+            New HSPI_izKNX.KNXGroupAddresPair With {.GroupAddress = "1/1/1", .Name = "Kitchen light", .dvRef = feature, .DPT = 1001},
+            New HSPI_izKNX.KNXGroupAddresPair With {.GroupAddress = "1/9/1", .Name = "Room temperature", .dvRef = feature, .DPT = 9001}}
         Using stream As New MemoryStream
             Call New BinaryFormatter().Serialize(stream, oldPairs)
             Dim ped As New PlugExtraData
@@ -61,12 +63,14 @@ Public Class StartTests
             host.UpdatePropertyByRef(feature, EProperty.PlugExtraData, ped)
         End Using
 
-        Dim output = Run("devices")
-        Assert.Contains("interface=branelorKNX value=-9999 status="""" type=""branelorKNX 1001""", DeviceLine(output, feature))
+        ' In the run that upgrades, the pairs stand under this plug-in's own name: controls and telegrams reach them.
+        Dim output = Run("devices", "control " & feature & " -11001", "knx 1/9/1 0C1A", "devices")
+        Assert.Contains("type=""branelorKNX 1001;-9001"" controls=[-11001=On", DeviceLine(output, feature))
         Assert.Contains("Feature ""KNX Root"" interface=branelorKNX value=0 status="""" type=""branelorKNX 999998""", DeviceLine(output, oldRoot))
         Assert.DoesNotContain("type=""branelorKNX 999998"" controls=[-99001", output)
-        ' The pair now stands under this plug-in's own name, and the bus reaches it.
-        Assert.Contains("value=-11001 ", DeviceLine(Run("knx 1/1/1 01", "devices"), feature))
+        Assert.Contains("Plug-in has 2 Group Addresses configured", output)
+        Assert.Contains("KNX write 1/1/1 01", output)
+        Assert.Contains("value=21 ", DeviceLine(output, feature))
     End Sub
 
 End Class
