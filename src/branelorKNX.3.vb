@@ -764,8 +764,7 @@ Partial Module branelorKNX
                     Case enumDataPointTypes.Dimming_Step
                         If iHS3Upgrade = 2 OrElse iHS3Upgrade = 0 AndAlso AP.Action >= 0 Then
                             ' StepType adds the step controls before the Stop button. Stop uses
-                            ' -34000 for dimming and -32003 for blinds, so the two step types keep
-                            ' different stop values.
+                            ' -34000, step code 0, for dimming and blinds alike.
                             StepType(dRef)
                             AddVSPairs(dRef, False, -34000, "Stop", 2, 2, EControlType.Button, -1, EControlUse.Dim)
                         End If
@@ -775,7 +774,7 @@ Partial Module branelorKNX
 
                         If iHS3Upgrade = 2 OrElse iHS3Upgrade = 0 AndAlso AP.Action >= 0 Then
                             StepType(dRef)
-                            AddVSPairs(dRef, False, -32003, "Stop", 2, 2, EControlType.Button, -1, EControlUse.Dim)
+                            AddVSPairs(dRef, False, -34000, "Stop", 2, 2, EControlType.Button, -1, EControlUse.Dim)
                         End If
                         If AP.Action = enumActions.Undefined Then AP.Action = AP.DPT
 

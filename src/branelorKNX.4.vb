@@ -39,7 +39,8 @@ Partial Module branelorKNX
             ' The pairs must be exactly two on the 360 scale, four on the 100 scale and three with
             ' a negative Action. Any other mix, even of six pairs, leaves the feature unchanged.
             If n360 = 2 AndAlso n100 = 4 AndAlso nPolled = 3 Then
-                ColorPickerType(featureRef)
+                ' SetupHSDevice asks once per colour pair; the feature gets one picker.
+                If Not hs.GetStatusControlsByRef(featureRef).Exists(Function(c) c.ControlType = EControlType.ColorPicker) Then ColorPickerType(featureRef)
                 hs.UpdatePropertyByRef(featureRef, EProperty.MiscFlag, "Color")
                 ' The range 0 to 16777215 is 2^24 - 1, which covers every 24-bit RGB value.
                 ' ColorPickerType uses the same range.

@@ -94,7 +94,8 @@ Partial Module branelorKNX
     Friend Function DecodeScale360Value(RawValue As Integer) As Integer
         ' Raw 127 gives 180 (180.7 truncated).
         Dim DecodedValue As Integer = Int(((RawValue + 1) / 255) * 360)
-        If DecodedValue = 259 Then
+        ' Raw 255 computes 361 and is reported as 360.
+        If DecodedValue > 360 Then
             DecodedValue = 360
         End If
         Return DecodedValue
@@ -283,11 +284,13 @@ Partial Module branelorKNX
     End Function
 
     Friend Function DecodeDimStep(RawValue As Integer) As enumActions
-        If RawValue = 0 Then
+        ' As EncodeDimStep writes it: step code 0 (either direction) is a stop, and bit 3 set
+        ' means brighten.
+        If (RawValue And 7) = 0 Then
             Return enumActions.Dimmer_Stop_Dim_Action
-        ElseIf RawValue <= 9 Then
+        ElseIf RawValue > 8 Then
             Return enumActions.Dimmer_Start_Brighten
-        ElseIf RawValue >= 9 Then
+        ElseIf RawValue < 8 Then
             Return enumActions.Dimmer_Start_Dimming
         Else
             Return -1
@@ -353,38 +356,34 @@ Partial Module branelorKNX
     Friend Function EncodeUnsignedFourOctect(Value As Double) As Byte()
         Dim RawValue(3) As Byte
 
-        ' Index 0 is the least significant byte. 70000 (0x11170) gives (0)=0x70, (1)=0x11,
-        ' (2)=0x01, (3)=0x00.
-        RawValue(3) = Int(Value / (256 * 256 * 256))
-        Dim Remainder As Double = Int(Value - (RawValue(3) * (256 * 256 * 256)))
-        RawValue(2) = Int(Remainder / (256 * 256))
-        Remainder = Int(Remainder - (RawValue(2) * (256 * 256)))
-        RawValue(1) = Int(Remainder / (256))
-        RawValue(0) = Int(Remainder - (RawValue(1) * 256))
+        ' Index 0 is the most significant byte, as the bus sends it. 70000 (0x11170) gives
+        ' (0)=0x00, (1)=0x01, (2)=0x11, (3)=0x70.
+        RawValue(0) = Int(Value / (256 * 256 * 256))
+        Dim Remainder As Double = Int(Value - (RawValue(0) * (256 * 256 * 256)))
+        RawValue(1) = Int(Remainder / (256 * 256))
+        Remainder = Int(Remainder - (RawValue(1) * (256 * 256)))
+        RawValue(2) = Int(Remainder / (256))
+        RawValue(3) = Int(Remainder - (RawValue(2) * 256))
         Return RawValue
     End Function
     Friend Function DecodeUnsignedFourOctet(ValueSet As Byte()) As Double
         Dim DecodedValue As Double = 0
-        ' This expects the same order as the encoder, with index 0 the least significant byte.
-        DecodedValue = ValueSet(0) + (ValueSet(1) * 256) + (ValueSet(2) * (256 * 256)) + (ValueSet(3) * (256 * 256 * 256))
+        ' This expects the same order as the encoder, with index 0 the most significant byte.
+        DecodedValue = (CDbl(ValueSet(0)) * (256 * 256 * 256)) + (ValueSet(1) * (256 * 256)) + (ValueSet(2) * 256) + ValueSet(3)
         Return DecodedValue
     End Function
     Friend Function EncodeSignedFourOctect(Value As Double) As Byte()
-        Dim RawValue(3) As Byte
-
-        RawValue(3) = Int(Value / (256 * 256 * 256))
-        Dim Remainder As Double = Int(Value - (RawValue(3) * (256 * 256 * 256)))
-        RawValue(2) = Int(Remainder / (256 * 256))
-        Remainder = Int(Remainder - (RawValue(2) * (256 * 256)))
-        RawValue(1) = Int(Remainder / (256))
-        RawValue(0) = Int(Remainder - (RawValue(1) * 256))
+        ' Two's complement with the most significant byte first, so -5 gives FF FF FF FB.
+        Dim RawValue As Byte() = BitConverter.GetBytes(CInt(Value))
+        Array.Reverse(RawValue)
         Return RawValue
     End Function
 
 
     Friend Function DecodeSignedFourOctet(ValueSet As Byte()) As Double
         Dim DecodedValue As Double = 0
-        DecodedValue = ValueSet(0) + (ValueSet(1) * 256) + (ValueSet(2) * (256 * 256)) + (ValueSet(3) * (256 * 256 * 256))
+        ' Two's complement with the most significant byte first, so FF FF FF FB gives -5.
+        DecodedValue = (CInt(ValueSet(0)) << 24) Or (CInt(ValueSet(1)) << 16) Or (CInt(ValueSet(2)) << 8) Or ValueSet(3)
         Return DecodedValue
     End Function
     Friend Function DecodeFloatFourOctet(ValueSet As Byte()) As Single

@@ -282,8 +282,14 @@ Partial Module branelorKNX
                             bData(3) = Data.Value(3)
                             DecodedValue = DecodeUnsignedFourOctet(bData)
 
-                        Case enumDataPointTypes.OneOctet_Building_Mode, enumDataPointTypes.OneOctet_Occupancy_Mode, enumDataPointTypes.OneOctet_HVAC_Mode
-                            DecodedValue = Convert.ToDouble(Data.Value(0))
+                        ' The mode is stored as the action value that EncodeBuildingMode,
+                        ' EncodeOccupancyMode and EncodeHVACMode turn into this byte.
+                        Case enumDataPointTypes.OneOctet_Building_Mode
+                            DecodedValue = -44001 - Data.Value(0)
+                        Case enumDataPointTypes.OneOctet_Occupancy_Mode
+                            DecodedValue = -45001 - Data.Value(0)
+                        Case enumDataPointTypes.OneOctet_HVAC_Mode
+                            DecodedValue = -43003 - Data.Value(0)
 
                     End Select
 

@@ -199,10 +199,10 @@ Partial Module branelorKNX
                 ' Asc reads only the first character, and it raises an ArgumentException on an
                 ' empty string. No Try here catches it.
                 KNXSendByte(GroupAddress, IntegerToByte(Asc(Value)), 3)
-            Case 16000, 16001 'max 16 characters
-                ' The array has 16 elements. Longer text is cut to 16 characters and shorter text
-                ' is padded with zero bytes.
-                Dim ByteTextArray(15) As Byte
+            Case 16000, 16001 'max 14 characters
+                ' The array has the 14 elements of a DPT 16 telegram. Longer text is cut to 14
+                ' characters and shorter text is padded with zero bytes.
+                Dim ByteTextArray(13) As Byte
                 For ix = 0 To ByteTextArray.Length - 1
                     If Value.Length > ix Then
                         ByteTextArray(ix) = IntegerToByte(Asc(Value.Chars(ix)))
@@ -273,6 +273,10 @@ Partial Module branelorKNX
 
             Case enumDataPointTypes.FourOctet_Unsigned
                 KNXSendFourOctectUnsigned(GroupAddress, Value, 3)
+
+            Case enumDataPointTypes.FourOctet_Signed, enumDataPointTypes.FourOctet_ActiveEnergy To enumDataPointTypes.FourOctet_ReactiveEnergyKVARH
+                ' KNXSendDoubleByte writes whatever bytes it is given, here all four.
+                KNXSendDoubleByte(GroupAddress, EncodeSignedFourOctect(Value), 3)
 
             Case enumDataPointTypes.ThreeOctet_Time_Of_Day
                 ' Value is seconds since midnight. For example, 45296 gives 12 h, 34 min and 56 s.
@@ -471,8 +475,8 @@ Partial Module branelorKNX
                     g = 0.0118
                 End If
             ElseIf 2 = (maxi) Then
-                If g < 0.0118 Then
-                    g = 0.0118000004440546
+                If b < 0.0118 Then
+                    b = 0.0118000004440546
                 End If
             End If
         End If

@@ -309,11 +309,12 @@ Public Class plugin
                     Dim dataType = CInt(dpts(indx))
                     ' Negative entries are skipped here. The color path needs exactly three
                     ' non-negative types, which receive hue, saturation and brightness in the
-                    ' order found.
+                    ' order found, each on the address its colour table holds (saturation and
+                    ' brightness share a DPT).
                     If dataType < 0 Then
                         Continue For
                     End If
-                    Dim GA = branelorKNX.FindDeviceGroupAddress(device_ref, Math.Abs(dataType), False)
+                    Dim GA As String = arrHandI(indx).Keys.Cast(Of String)().First()
                     GArr(cnt) = GA
                     DPTArr(cnt) = CInt(dataType)
                     cnt += 1

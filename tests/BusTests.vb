@@ -34,14 +34,17 @@ Public Class BusTests
     Sub SwitchControlAndStepTelegrams()
         Dim r = Receive({"1/1/1", "1/1/2", "1/2/1", "1/3/1"}, "knx 1/1/1 01", "knx 1/1/2 00", "knx 1/2/1 03", "knx 1/3/1 00")
         Assert.Equal({"-11001 status=""""", "-11002 status=""""", "-21001 status=""""", "-31003 status="""""}, f.Select(Function(x) Value(r, x)))
+        ' Bit 3 is the direction (set: brighten), and step code 0 is a stop either way.
+        Assert.Equal({"-31002", "-31003", "-31001"}, {"01", "08", "0C"}.Select(Function(b) Value(Run("knx 1/3/1 " & b, "devices"), f(3)).Split(" "c)(0)))
     End Sub
 
     <Fact>
     Sub NumberTelegrams()
         Dim r = Receive({"1/5/1", "1/5/3", "1/5/4", "1/5/10", "1/6/1", "1/7/1", "1/8/1", "1/12/1", "1/13/1", "1/14/56"},
-                        "knx 1/5/1 80", "knx 1/5/3 80", "knx 1/5/4 C8", "knx 1/5/10 07", "knx 1/6/1 FB", "knx 1/7/1 03E8",
-                        "knx 1/8/1 FFFB", "knx 1/12/1 70110100", "knx 1/13/1 E8030000", "knx 1/14/56 44BB8000")
-        Assert.Equal({"50", "182", "200", "7", "-5", "1000", "-5", "70000", "1000", "1500"}, f.Select(Function(x) Value(r, x).Split(" "c)(0)))
+                        "knx 1/5/1 80", "knx 1/5/3 B7", "knx 1/5/4 C8", "knx 1/5/10 07", "knx 1/6/1 FB", "knx 1/7/1 03E8",
+                        "knx 1/8/1 FFFB", "knx 1/12/1 80011170", "knx 1/13/1 FFFFFFFB", "knx 1/14/56 44BB8000")
+        Assert.Equal({"50", "259", "200", "7", "-5", "1000", "-5", "2147553648", "-5", "1500"}, f.Select(Function(x) Value(r, x).Split(" "c)(0)))
+        Assert.StartsWith("360 ", Value(Run("knx 1/5/3 FF", "devices"), f(1)))
     End Sub
 
     <Fact>
@@ -62,10 +65,11 @@ Public Class BusTests
 
     <Fact>
     Sub SceneAndModeTelegrams()
-        Dim r = Receive({"1/17/1", "1/18/1", "1/20/102"}, "knx 1/17/1 3F", "knx 1/18/1 84", "knx 1/20/102 01")
+        Dim r = Receive({"1/17/1", "1/18/1", "1/20/102", "1/20/2", "1/20/3"}, "knx 1/17/1 3F", "knx 1/18/1 84", "knx 1/20/102 01", "knx 1/20/2 02", "knx 1/20/3 01")
         Assert.StartsWith("64 ", Value(r, f(0)))
         Assert.StartsWith("-9999 ", Value(r, f(1)))
-        Assert.StartsWith("1 ", Value(r, f(2)))
+        ' Modes read as the action values of their buttons: Comfort, Protection, Standby.
+        Assert.Equal({"-43004", "-44003", "-45002"}, f.Skip(2).Select(Function(x) Value(r, x).Split(" "c)(0)))
         Assert.StartsWith("-5 ", Value(Run("knx 1/17/1 84", "devices"), f(0)))
     End Sub
 

@@ -35,6 +35,8 @@ Public Class ControlTests
     Sub StepButtonsSendTheirStepCodes()
         Dim output = PressLabels(Press({"1/3/1 Control"}), "Step \+ 3", "Step - 2")
         Assert.Contains("1/3/1 0B | 1/3/1 02", Writes(output))
+        ' A blind's Stop is step code 0, as the dimmer's is.
+        Assert.Contains("KNX write 1/3/2 08", PressLabels(Press({"1/3/2 Control"}), "Stop"))
     End Sub
 
     <Fact>
@@ -46,7 +48,8 @@ Public Class ControlTests
         Assert.Contains("KNX write 1/6/1 FB", Press({"1/6/1 Control"}, "control {f} -5"))
         Assert.Contains("KNX write 1/7/1 03 E8", Press({"1/7/1 Control"}, "control {f} 1000"))
         Assert.Contains("KNX write 1/8/1 FF FB", Press({"1/8/1 Control"}, "control {f} -5"))
-        Assert.Contains("KNX write 1/12/1 70 11 01 00", Press({"1/12/1 Control"}, "control {f} 70000"))
+        Assert.Contains("KNX write 1/12/1 00 01 11 70", Press({"1/12/1 Control"}, "control {f} 70000"))
+        Assert.Contains("KNX write 1/13/1 FF FF FF FB", Press({"1/13/1 Control"}, "control {f} -5"))
     End Sub
 
     <Fact>
@@ -68,13 +71,16 @@ Public Class ControlTests
     Sub ModeButtonsSendTheModeByte()
         Assert.Contains("KNX write 1/20/2 02", PressLabels(Press({"1/20/2 Control"}), "Protection"))
         Assert.Contains("KNX write 1/20/3 01", PressLabels(Press({"1/20/3 Control"}), "Standby"))
-        Dim output = PressLabels(Press({"1/20/102 Control"}), "Comfort", "Building Protection", "Next")
-        Assert.Contains("1/20/102 01 | 1/20/102 04 | 1/20/102 00", Writes(output))
+        Dim output = PressLabels(Press({"1/20/102 Control"}), "Comfort", "Building Protection")
+        Assert.Contains("1/20/102 01 | 1/20/102 04", Writes(output))
+        ' Next and Previous step from the mode that came in last (Comfort).
+        output = Run("knx 1/20/102 01", "control " & f & " -43001", "control " & f & " -43002")
+        Assert.Contains("1/20/102 02 | 1/20/102 00", Writes(output))
     End Sub
 
     <Fact>
     Sub TypedTextGoesOnTheBus()
-        Assert.Contains("KNX write 1/16/0 48 65 6C 6C 6F 00 00 00 00 00 00 00 00 00 00 00", Press({"1/16/0 Control"}, "control {f} 0 Hello"))
+        Assert.Matches("KNX write 1/16/0 48 65 6C 6C 6F( 00){9}\r?\n", Press({"1/16/0 Control"}, "control {f} 0 Hello"))
         Assert.Contains("KNX write 1/4/1 41", Press({"1/4/1 Control"}, "control {f} 0 A"))
     End Sub
 
@@ -87,10 +93,12 @@ Public Class ControlTests
 
     <Fact>
     Sub ColourPickerSendsHueSaturationAndBrightness()
-        Dim output = Press({"2/1/1 Control", "2/1/2 Status", "2/1/3 Control", "2/1/4 Status", "2/1/5 Control", "2/1/6 Status"}, "control {f} 0 FF8000")
-        Assert.Contains("ColorPicker(0..16777215)", DeviceLine(output, f))
-        Assert.Contains("KNX write 2/1/1 15", output)
-        Assert.Contains("KNX write 2/1/3 FF", output)
+        Dim output = Press({"2/1/1 Control", "2/1/2 Status", "2/1/3 Control", "2/1/4 Status", "2/1/5 Control", "2/1/6 Status"}, "control {f} 0 804020",
+                           "knx 2/1/2 A9", "knx 2/1/4 FF", "knx 2/1/6 FF", "devices")
+        Assert.Single(Regex.Matches(DeviceLine(output, f), "ColorPicker\(0..16777215\)"))
+        Assert.Contains("2/1/1 0E | 2/1/3 BF | 2/1/5 80", Writes(output))
+        ' Blue at full saturation and brightness (240 degrees) reads 0000FF.
+        Assert.Contains("value=255 ", DeviceLine(output, f))
     End Sub
 
     <Fact>
