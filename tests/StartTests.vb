@@ -32,7 +32,7 @@ Public Class StartTests
 
     <Fact>
     Sub GeneralTimerReconnectsABrokenTunnel()
-        Fresh("KNXBusTunnel=True", "ConnectionKeepAlive=True")
+        Fresh("KNXBusTunnel=True", "ConnectionKeepAlive=True", "IPAddress=127.0.0.1")
         Dim output = Run("control 2 -99002", Sub() branelorKNX.GeneralTimer_Elapsed(Nothing, Nothing), "devices")
         Assert.Equal(2, output.Split({"Status is: Connected"}, StringSplitOptions.None).Length - 1)
         Assert.Contains("value=0 ", DeviceLine(output, 2))
