@@ -23,8 +23,8 @@ Public Enum enumActions
     Binary_On = -11001
     Binary_Off = -11002
     Binary_Toggle = -11003
-    Scene_On = -11003
-    Scene_Off = -11004
+    Scene_On = -11004
+    Scene_Off = -11005
 
     ' Device - Universal - Control Switch
     Control_On = -21001
@@ -39,7 +39,7 @@ Public Enum enumActions
 
     ' Device - Universal - Blinds/Shutter Actions
     Blinds_Open = -32001
-    Blinds_Close = 32002
+    Blinds_Close = -32002
     Blinds_Start_Opening = -32003
     Blinds_Start_Closing = -32004
     Blinds_Stop_OpenClose = -32005

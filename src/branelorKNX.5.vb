@@ -147,6 +147,8 @@ Partial Module branelorKNX
 
     Friend Function EncodeSignedTwoOctect(Value As Double) As Byte()
         Dim RawValue(1) As Byte
+        ' A negative value is sent as its two's complement, so -5 gives (1)=255 and (0)=251.
+        If Value < 0 Then Value += 65536
         RawValue(1) = Int(Value / (256))
         RawValue(0) = Int(Value - (RawValue(1) * 256))
         Return RawValue
@@ -297,11 +299,13 @@ Partial Module branelorKNX
         End If
     End Function
     Friend Function DecodeBlindsStep(RawValue As Integer) As enumActions
-        If RawValue = 0 Then
+        ' As EncodeBlindsStep writes it: step code 0 (either direction) is a stop, and bit 3 set
+        ' means opening.
+        If (RawValue And 7) = 0 Then
             Return enumActions.Blinds_Stop_OpenClose
-        ElseIf RawValue <= 9 Then
+        ElseIf RawValue > 8 Then
             Return enumActions.Blinds_Start_Opening
-        ElseIf RawValue >= 9 Then
+        ElseIf RawValue < 8 Then
             Return enumActions.Blinds_Start_Closing
         Else
             Return -1

@@ -62,6 +62,7 @@ Partial Module branelorKNX
             RemoveHandler KNXBus.StateChanged, New System.Action(Of BusConnectionStatus)(AddressOf KNXStateChangeEvent)
             RemoveHandler KNXBus.GroupValueReceived, New System.Action(Of Knx.Bus.Common.GroupValueEventArgs)(AddressOf GroupValueReceivedEvent)
             RemoveHandler KNXBus.GroupValueReadReceived, New System.Action(Of Knx.Bus.Common.GroupValueEventArgs)(AddressOf GroupValueReadReceivedEvent)
+            RemoveHandler KNXBus.LocalInterfaceAddressChanged, New System.Action(Of Knx.Bus.Common.IndividualAddress)(AddressOf LocalInterfaceAddressChangedEvent)
 
         Catch ex As Exception
             WriteLog("branelorKNX ERROR", "Problem closing KNX Tunnel. Error message: " & ex.Message, 0, False)
@@ -196,9 +197,9 @@ Partial Module branelorKNX
     Friend Sub EncodeAndSendText(ByVal GroupAddress As String, ByVal Value As String, ByVal DPT As Integer)
         Select Case DPT
             Case 4001, 4002 'single character (key code)
-                ' Asc reads only the first character, and it raises an ArgumentException on an
-                ' empty string. No Try here catches it.
-                KNXSendByte(GroupAddress, IntegerToByte(Asc(Value)), 3)
+                ' Asc reads only the first character. An empty text sends 0, as DPT 16 pads with
+                ' zero bytes.
+                KNXSendByte(GroupAddress, IntegerToByte(If(Value = "", 0, Asc(Value))), 3)
             Case 16000, 16001 'max 14 characters
                 ' The array has the 14 elements of a DPT 16 telegram. Longer text is cut to 14
                 ' characters and shorter text is padded with zero bytes.
