@@ -40,7 +40,7 @@ Partial Module utils
                 PED.AddNamed(PEDName, Newtonsoft.Json.JsonConvert.SerializeObject(PEDValue).ToString)
             End If
         Catch ex As Exception
-            Console.WriteLine("PEDAdd ", ex.Message)
+            Console.WriteLine("PEDAdd " & ex.Message)
         End Try
     End Sub
     Public Sub PEDAddColor(dvRef As Integer, PEDValue As Hashtable())
@@ -58,7 +58,7 @@ Partial Module utils
             End If
             hs.UpdatePropertyByRef(dvRef, EProperty.PlugExtraData, PED)
         Catch ex As Exception
-            Console.WriteLine("PEDAddColor ", ex.Message)
+            Console.WriteLine("PEDAddColor " & ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -79,7 +79,7 @@ Partial Module utils
             tmp = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Hashtable())(value, settings)
             Return tmp
         Catch ex As Exception
-            Console.WriteLine("PEDGetColor ", ex.Message)
+            Console.WriteLine("PEDGetColor " & ex.Message)
             Return Nothing
         End Try
 
@@ -101,7 +101,7 @@ Partial Module utils
             End If
             hs.UpdatePropertyByRef(dvRef, EProperty.PlugExtraData, PED)
         Catch ex As Exception
-            Console.WriteLine("PEDAddScale ", ex.Message)
+            Console.WriteLine("PEDAddScale " & ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -142,7 +142,7 @@ Partial Module utils
             Dim yourObject = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of KNXGroupAddresPair))(value, settings)
             Return yourObject
         Catch ex As Exception
-            Console.WriteLine("PEDGet ", ex.Message)
+            Console.WriteLine("PEDGet " & ex.Message)
             Return Nothing
         End Try
 

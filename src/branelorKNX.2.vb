@@ -63,6 +63,8 @@ Partial Module branelorKNX
                         Dim tmpList As New List(Of KNXGroupAddresPair)
                         'This code assumes that there is just one version of the group address list,
                         tmpList = HS3PEDGet(tmpPed, "izknxped")
+                        ' A list that can't be read is left where it is, with the device unchanged
+                        If tmpList Is Nothing Then Continue For
 
                         'Does this device have any existing properly defined status controls? (HS3 only)
                         Dim bHasProperControls As Boolean = (hs.GetStatusControlCountByRef(dv) > 0)
@@ -250,7 +252,8 @@ Partial Module branelorKNX
                 End Using
             End If
 
-        Catch
+        Catch ex As Exception
+            WriteLog("branelorKNX ERROR", "Unable to read " & PEDName & ": " & ex.Message, 0, False)
         End Try
 
         Return Nothing
@@ -410,6 +413,7 @@ Partial Module branelorKNX
         TI.SubType = 0
         hs.UpdatePropertyByRef(ref, EProperty.DeviceType, TI)
         hs.GetFeatureByRef(ref).AddMiscFlag(EMiscFlag.ShowValues)
+        hs.UpdatePropertyByRef(ref, EProperty.MiscFlag, EMiscFlag.ShowValues)
 
         'Now we need to clean up the external devices - make sure that they don't have Polling set. 
         hs.ClearStatusControlsByRef(ref)

@@ -245,7 +245,7 @@ Partial Module branelorKNX
                         If AP.Action > 0 OrElse iHS3Upgrade = 2 Then
                             AddVSPairs(dRef, False, -11001, "On", 1, 1, EControlType.Button, -1, EControlUse.On)
                             AddVSPairs(dRef, False, -11002, "Off", 1, 2, EControlType.Button, -1, EControlUse.Off)
-                            AddVSPairs(dRef, False, -11003, "Toggle", 1, 2, EControlType.Button, -1, EControlUse.Off)
+                            AddVSPairs(dRef, False, -11003, "Toggle", 1, 3, EControlType.Button, -1, EControlUse.Off)
                         End If
 
                         If AP.Action = enumActions.Undefined Then AP.Action = 0 - AP.DPT
@@ -1276,8 +1276,10 @@ Partial Module branelorKNX
                 'One last thing - set the new feature to the correct initial value
                 Dim feature As HsFeature = hs.GetFeatureByRef(dRef)
                 ' This runs once for each pair with a group address, so with several pairs it
-                ' repeats on the same feature.
+                ' repeats on the same feature. The feature is the host's copy, so the flag is
+                ' written back.
                 feature.AddMiscFlag(EMiscFlag.ShowValues)
+                hs.UpdatePropertyByRef(dRef, EProperty.MiscFlag, EMiscFlag.ShowValues)
                 ' -9999 matches the unknown.png graphic of the two-state types, so those show
                 ' unknown until a real value is set. Some types use a range graphic instead. If
                 ' the range contains -9999, as -32768 to 32767 does, that range's image shows. If

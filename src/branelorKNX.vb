@@ -217,7 +217,7 @@ Partial Module branelorKNX
             Dim sValue As String = hs.GetINISetting("SETTINGS", sName, "NONE", IniFileName)
             If sValue = "NONE" Then
                 hs.SaveINISetting("SETTINGS", sName, "3.0.0.1", IniFileName)
-                Return CStr(1)
+                Return "3.0.0.1"
             Else
                 Return sValue
             End If

@@ -497,6 +497,7 @@ Public Class plugin
         ' This loop is reached only when the first loop did not send anything. The first positive
         ' type with an address decides what is sent.
         For Each dataType As String In dpts
+            If Not (IsNumeric(dataType)) Then Continue For
             Dim dpt As enumDataPointTypes = CInt(dataType)
             If dpt > 0 Then
                 DC = branelorKNX.FindDeviceGroupAddress(device_ref, CInt(dataType), False)
@@ -632,6 +633,8 @@ Public Class plugin
             '   Startup this Specific Interface
             stage = "5"
             msg = ReadXML()
+            ' Without knx.xml the plug-in still starts, with no group addresses to offer.
+            If msg <> "" Then WriteLog("branelorKNX ERROR", msg, 0, False)
 
             stage = "7"
             msg = branelorInit()
@@ -643,11 +646,12 @@ Public Class plugin
             Return msg
 
         Catch ex As Exception
-            WriteLog("branelorKNX ERROR", "Progress=" & stage & " " & ex.Message, 0, True)
+            msg = "Progress=" & stage & " " & ex.Message
+            WriteLog("branelorKNX ERROR", msg, 0, True)
 
         End Try
 
-        Return ""
+        Return msg
     End Function
 
     Public Sub ShutdownIO()

@@ -81,7 +81,7 @@ Partial Module utils
                 IO.File.AppendAllText((gEXEPath & slash & "Debug Logs" & slash & IFACE_NAME) + ".log", Now.ToString & " ~ " & Message & vbCrLf)
             ElseIf IO.Directory.Exists(gEXEPath & slash & "Logs") Then
 
-                IO.File.AppendAllText((gEXEPath & slash & "Logs\" & IFACE_NAME) + ".log", Now.ToString & " ~ " & Message & vbCrLf)
+                IO.File.AppendAllText((gEXEPath & slash & "Logs" & slash & IFACE_NAME) + ".log", Now.ToString & " ~ " & Message & vbCrLf)
             Else
 
                 IO.File.AppendAllText((gEXEPath & slash & IFACE_NAME) + ".log", Now.ToString & " ~ " & Message & vbCrLf)

@@ -134,8 +134,9 @@ Namespace HomeSeer.PluginSdk
             Return GetDeviceByRef(ref)
         End Function
 
+        ''' <summary>The host's copy: a change to it reaches the host only through UpdatePropertyByRef.</summary>
         Public Function GetFeatureByRef(ref As Integer) As HsFeature Implements IHsController.GetFeatureByRef
-            Return Find(ref)
+            Return Clone(Find(ref))
         End Function
 
         Public Function IsRefDevice(ref As Integer) As Boolean Implements IHsController.IsRefDevice
@@ -183,7 +184,7 @@ Namespace HomeSeer.PluginSdk
                 Case EProperty.LastChange : d.LastChange = value
                 Case EProperty.DeviceType, EProperty.DeviceType_DEPRECATED : d.DeviceType = Clone(DirectCast(value, Identification.TypeInfo))
                 Case EProperty.ImageLargePath : d.ImageLargePath = value
-                Case EProperty.MiscFlag : If Not d.MiscFlags.Contains(CStr(value)) Then d.MiscFlags.Add(CStr(value))
+                Case EProperty.MiscFlag : If Not d.MiscFlags.Contains(value.ToString()) Then d.MiscFlags.Add(value.ToString())
                 Case EProperty.AdditionalStatusData : d.AdditionalStatusData = New List(Of String)(DirectCast(value, IEnumerable(Of String)))
             End Select
             Save()

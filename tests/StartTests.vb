@@ -17,8 +17,11 @@ Public Class StartTests
         ' Stopping closes the bus connection.
         Assert.EndsWith("Status is: Closed", first.TrimEnd())
 
+        ' Without knx.xml the start goes on, and the log says why no addresses are offered.
+        File.Delete(Path.Combine(Config, "knx.xml"))
         Dim second = Run("devices")
         Assert.DoesNotContain("3 Device", second)
+        Assert.Contains("Error branelorKNX: Unable to find KNX network definition in ", second)
     End Sub
 
     <Fact>
@@ -50,27 +53,38 @@ Public Class StartTests
         Dim host As New StandInHost
         Dim oldRoot = host.CreateDevice(DeviceFactory.CreateDevice("izKNX").WithName("KNX Root").PrepareForHs())
         host.UpdatePropertyByRef(oldRoot, EProperty.DeviceType, New TypeInfo With {.SubTypeDescription = "KNX Root Device"})
-        Dim device = host.CreateDevice(DeviceFactory.CreateDevice("izKNX").WithName("Old light").PrepareForHs())
-        Dim feature = host.CreateFeatureForDevice(FeatureFactory.CreateFeature("izKNX").WithName("Old light").PrepareForHsDevice(device))
+        ' An izKNX feature whose "izknxped" holds these pairs (address:DPT), or this text.
+        Dim oldFeature = Function(pairs As String(), text As String)
+                             Dim device = host.CreateDevice(DeviceFactory.CreateDevice("izKNX").WithName("Old light").PrepareForHs())
+                             Dim ref = host.CreateFeatureForDevice(FeatureFactory.CreateFeature("izKNX").WithName("Old light").PrepareForHsDevice(device))
+                             Using stream As New MemoryStream
+                                 Call New BinaryFormatter().Serialize(stream, pairs.Select(Function(p) New HSPI_izKNX.KNXGroupAddresPair With {
+                                     .GroupAddress = p.Split(":"c)(0), .Name = "Old", .dvRef = ref, .DPT = CInt(p.Split(":"c)(1))}).ToList())
+                                 Dim ped As New PlugExtraData
+                                 ped.AddNamed("izknxped", If(text, Convert.ToBase64String(stream.ToArray())))
+                                 host.UpdatePropertyByRef(ref, EProperty.PlugExtraData, ped)
+                             End Using
+                             Return ref
+                         End Function
+        Dim feature = oldFeature({"1/1/1:1001", "1/9/1:9001"}, Nothing)
         host.AddStatusControlToFeature(feature, New Controls.StatusControl(Controls.EControlType.Button) With {.ControlUse = Controls.EControlUse.On, .TargetValue = 1, .Label = "On"})
-        Dim oldPairs As New List(Of HSPI_izKNX.KNXGroupAddresPair) From {
-            New HSPI_izKNX.KNXGroupAddresPair With {.GroupAddress = "1/1/1", .Name = "Kitchen light", .dvRef = feature, .DPT = 1001},
-            New HSPI_izKNX.KNXGroupAddresPair With {.GroupAddress = "1/9/1", .Name = "Room temperature", .dvRef = feature, .DPT = 9001}}
-        Using stream As New MemoryStream
-            Call New BinaryFormatter().Serialize(stream, oldPairs)
-            Dim ped As New PlugExtraData
-            ped.AddNamed("izknxped", Convert.ToBase64String(stream.ToArray()))
-            host.UpdatePropertyByRef(feature, EProperty.PlugExtraData, ped)
-        End Using
+        ' A pair with no address leaves an empty entry in the type list.
+        Dim scene = oldFeature({":1001", "1/17/1:17001"}, Nothing)
+        Dim unreadable = oldFeature({}, "not a list")
 
         ' In the run that upgrades, the pairs stand under this plug-in's own name: controls and telegrams reach them.
-        Dim output = Run("devices", "control " & feature & " -11001", "knx 1/9/1 0C1A", "devices")
+        Dim output = Run("devices", "control " & feature & " -11001", "knx 1/9/1 0C1A", "control " & scene & " 5", "devices")
         Assert.Contains("type=""branelorKNX 1001;-9001"" controls=[-11001=On", DeviceLine(output, feature))
         Assert.Contains("Feature ""KNX Root"" interface=branelorKNX value=0 status="""" type=""branelorKNX 999998""", DeviceLine(output, oldRoot))
         Assert.DoesNotContain("type=""branelorKNX 999998"" controls=[-99001", output)
-        Assert.Contains("Plug-in has 2 Group Addresses configured", output)
+        Assert.Contains("Plug-in has 4 Group Addresses configured", output)
         Assert.Contains("KNX write 1/1/1 01", output)
         Assert.Contains("value=21 ", DeviceLine(output, feature))
+        Assert.Contains("KNX write 1/17/1 04", output)
+        ' A list that can't be read stays as it was, and the log says so.
+        Assert.Contains("Error branelorKNX: Unable to read izknxped: ", output)
+        Assert.Contains("interface=izKNX", DeviceLine(output, unreadable))
+        Assert.True(DirectCast(New StandInHost().GetPropertyByRef(unreadable, EProperty.PlugExtraData), PlugExtraData).Named.ContainsKey("izknxped"))
     End Sub
 
 End Class
