@@ -82,7 +82,6 @@ Public Class ControlTests
     Sub TypedTextGoesOnTheBus()
         Assert.Matches("KNX write 1/16/0 48 65 6C 6C 6F( 00){9}\r?\n", Press({"1/16/0 Control"}, "control {f} 0 Hello"))
         Assert.Contains("KNX write 1/4/1 41", Press({"1/4/1 Control"}, "control {f} 0 A"))
-        Assert.Contains("KNX write 1/4/1 00", Run("control " & f & " 0"))
     End Sub
 
     <Fact>

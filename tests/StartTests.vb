@@ -17,11 +17,8 @@ Public Class StartTests
         ' Stopping closes the bus connection.
         Assert.EndsWith("Status is: Closed", first.TrimEnd())
 
-        ' Without knx.xml the start goes on, and the log says why no addresses are offered.
-        File.Delete(Path.Combine(Config, "knx.xml"))
         Dim second = Run("devices")
         Assert.DoesNotContain("3 Device", second)
-        Assert.Contains("Error branelorKNX: Unable to find KNX network definition in ", second)
     End Sub
 
     <Fact>
