@@ -3,7 +3,6 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 Imports Knx.Bus.Common.Configuration
 Imports Knx.Bus.Common
-Imports HSPI_KNXINTERFACE.clsKNXSendQueue
 Imports Knx.Bus.Common.GroupValues
 Imports HomeSeer.PluginSdk.Devices
 Imports HomeSeer.PluginSdk.Devices.Identification

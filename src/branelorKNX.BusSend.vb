@@ -1,7 +1,5 @@
 Imports System.Runtime.Serialization.Formatters
 Imports System.Threading.Thread
-Imports Scheduler
-Imports HomeSeerAPI
 Imports Newtonsoft.Json
 Imports Knx.Falcon.Sdk
 Imports Knx.Bus.Common
@@ -11,7 +9,6 @@ Imports HomeSeer.PluginSdk.Devices
 Imports HomeSeer.PluginSdk.Devices.Controls
 Imports HomeSeer.Jui.Views
 Imports HomeSeer.Jui.Types
-Imports HomeSeer.UI
 Imports System.Reflection
 Partial Module branelorKNX
 

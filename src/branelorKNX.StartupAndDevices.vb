@@ -9,7 +9,6 @@ Imports Knx.Falcon
 Imports Knx.Falcon.Sdk
 Imports Newtonsoft.Json.Linq
 Imports System.Runtime.Serialization.Formatters.Binary
-Imports HSPI_branelorKNX.Enums
 Imports HSPI_branelorKNX.utils
 Imports HomeSeer.PluginSdk.Devices.Identification
 Imports HomeSeer.PluginSdk.Devices

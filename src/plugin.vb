@@ -11,8 +11,6 @@ Imports HomeSeer.PluginSdk.Devices.Identification
 Imports HomeSeer.PluginSdk.Devices
 Imports HomeSeer.PluginSdk.Devices.Controls
 Imports HomeSeer.PluginSdk.Logging
-Imports branelorWebFunctions
-Imports branelorKNX
 
 ''' <summary>
 ''' Links host devices to KNX group addresses: builds and validates the per-device settings page,

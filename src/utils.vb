@@ -1,5 +1,4 @@
 Imports HomeSeer.PluginSdk
-Imports Scheduler
 Imports Newtonsoft.Json
 Imports HomeSeer.Jui.Views
 Partial Module utils
