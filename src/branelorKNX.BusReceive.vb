@@ -36,7 +36,7 @@ Partial Module branelorKNX
                 oFeature = hs.GetFeatureByRef(iRef)
 
                 If oFeature IsNot Nothing Then
-                    Dim oTypeInfo As TypeInfo = CType(hs.GetPropertyByRef(oFeature.Ref, CType(10, EProperty)), TypeInfo)
+                    Dim oTypeInfo As TypeInfo = hs.GetPropertyByRef(oFeature.Ref, EProperty.DeviceType)
 
                     ' False is returned only here, when the feature has no type info or its
                     ' subtype text is too short to hold the interface name plus one separator
@@ -49,10 +49,9 @@ Partial Module branelorKNX
                     ' characters.
                     Dim sDeviceType As String = Right(oTypeInfo.SubTypeDescription, oTypeInfo.SubTypeDescription.Length - IFACE_NAME.Length - 1)
 
-                    Dim iNoUpdate As Integer = 999998
                     ' A subtype of 999998 marks a feature that must never be updated from the bus.
                     ' It still counts as handled.
-                    If sDeviceType = iNoUpdate.ToString Then Return True
+                    If sDeviceType = id.ToString Then Return True
 
                     Dim arrDeviceType As String() = Split(sDeviceType, ";")
 
@@ -284,11 +283,11 @@ Partial Module branelorKNX
                         ' The mode is stored as the action value that EncodeBuildingMode,
                         ' EncodeOccupancyMode and EncodeHVACMode turn into this byte.
                         Case enumDataPointTypes.OneOctet_Building_Mode
-                            DecodedValue = -44001 - Data.Value(0)
+                            DecodedValue = enumActions.BuildingMode_InUse - Data.Value(0)
                         Case enumDataPointTypes.OneOctet_Occupancy_Mode
-                            DecodedValue = -45001 - Data.Value(0)
+                            DecodedValue = enumActions.OccupancyMode_Occupied - Data.Value(0)
                         Case enumDataPointTypes.OneOctet_HVAC_Mode
-                            DecodedValue = -43003 - Data.Value(0)
+                            DecodedValue = enumActions.TStatMode_Auto - Data.Value(0)
 
                     End Select
 

@@ -225,7 +225,7 @@ Partial Module branelorKNX
                 1100
                 ' Only the value -11001 sends true. Every other value, including 0 and 1, sends
                 ' false for all the DPT 1 types listed above.
-                KNXSendBoolean(GroupAddress, Value = -11001, 3)
+                KNXSendBoolean(GroupAddress, Value = enumActions.Binary_On, 3)
 
             Case enumDataPointTypes.Switch_Control, enumDataPointTypes.Boolean_Control, _
                  enumDataPointTypes.Enable_Control, enumDataPointTypes.Ramp_Control, _

@@ -278,7 +278,7 @@ Partial Module branelorKNX
             sc.TargetValue = s
             ' The label is -34000 - s, so a value of -34003 reads "Step + 3". This matches the
             ' graphic range -34007 to -34001 below.
-            sc.Label = "Step + " & (-34000 - s).ToString
+            sc.Label = "Step + " & (enumActions.Step_Increase_0 - s).ToString
             sc.ControlUse = EControlUse.Dim
             hs.AddStatusControlToFeature(featureRef, sc)
         Next
@@ -288,7 +288,7 @@ Partial Module branelorKNX
             sc.IsRange = False
             ' The label uses -33000 - s, so a value of -33002 reads "Step - 2".
             sc.TargetValue = s
-            sc.Label = "Step - " & (-33000 - s).ToString
+            sc.Label = "Step - " & (enumActions.Step_Decrease_0 - s).ToString
             sc.ControlUse = EControlUse.NotSpecified
             hs.AddStatusControlToFeature(featureRef, sc)
         Next
@@ -331,7 +331,7 @@ Partial Module branelorKNX
                             ' The text after the first IFACE_NAME.Length + 1 characters of the
                             ' subtype is compared with "999998". The length check above makes sure
                             ' that text is not empty.
-                            If Right(t.SubTypeDescription, t.SubTypeDescription.Length - IFACE_NAME.Length - 1) = 999998.ToString Then
+                            If Right(t.SubTypeDescription, t.SubTypeDescription.Length - IFACE_NAME.Length - 1) = id.ToString Then
                                 Return Nothing
                             End If
 

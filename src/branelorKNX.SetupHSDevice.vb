@@ -54,7 +54,7 @@ Partial Module branelorKNX
                 ' clear of the values the types below use.
                 For Each igAP As KNXGroupAddresPair In ActionPairs
                     If igAP.PollMe Then
-                        AddVSPairs(dRef, False, -99003, "Poll", 1, 1, EControlType.Button, -1, EControlUse.NotSpecified)
+                        AddVSPairs(dRef, False, enumActions.Poll, "Poll", 1, 1, EControlType.Button, -1, EControlUse.NotSpecified)
                         Exit For
                     End If
                 Next
@@ -1292,7 +1292,7 @@ Partial Module branelorKNX
         ' Written once after the loop, covering the whole list, to the first pair's feature. With
         ' an empty list the loop never runs: dRef stays -1, DeviceSubType is empty, and the update
         ' below targets ref -1.
-        hsTI.ApiType = CType(513, EApiType)
+        hsTI.ApiType = EApiType.Feature
         hsTI.Type = 0
         ' For example, three pairs whose Action text is A, none (no group address) and B give
         ' IFACE_NAME, a space, then "A;;B". The empty middle entry keeps positions aligned with

@@ -109,7 +109,7 @@ Partial Module branelorKNX
                     Else
                         Dim ti As TypeInfo = hs.GetPropertyByRef(dv, EProperty.DeviceType)
                         If ti.SubTypeDescription = "KNX Root Device" Then
-                            ti.ApiType = 512
+                            ti.ApiType = EApiType.Device
                             ti.Type = 0
                             ti.SubTypeDescription = NewRootIntf
                             ti.SubType = 0
@@ -355,7 +355,7 @@ Partial Module branelorKNX
 #Region "Device related functions"
 
     Private Function PollExists(ByVal ref As Integer) As Boolean
-        Dim sc As Controls.StatusControl = hs.GetStatusControlForValue(ref, -99003)
+        Dim sc As Controls.StatusControl = hs.GetStatusControlForValue(ref, enumActions.Poll)
 
         If sc IsNot Nothing Then
             Return True
@@ -379,7 +379,7 @@ Partial Module branelorKNX
 
         dvRef = hs.CreateDevice(newNDD)
 
-        ti.ApiType = 512
+        ti.ApiType = EApiType.Device
         ti.Type = 0
         ti.SubTypeDescription = IFACE_NAME & " " & id.ToString()
         ti.SubType = 0
@@ -406,7 +406,7 @@ Partial Module branelorKNX
 
         Dim TI As New TypeInfo
 
-        TI.ApiType = 513
+        TI.ApiType = EApiType.Feature
         TI.Type = 0
         TI.SubTypeDescription = IFACE_NAME & " " & id.ToString()
         TI.SubType = 0
@@ -417,8 +417,8 @@ Partial Module branelorKNX
         'Now we need to clean up the external devices - make sure that they don't have Polling set. 
         hs.ClearStatusControlsByRef(ref)
         hs.ClearStatusGraphicsByRef(ref)
-        Call AddVSPairs(ref, False, -99001, enumActions.Connect.ToString, 1, 1, EControlType.Button, -1, EControlUse.NotSpecified)
-        Call AddVSPairs(ref, False, -99002, enumActions.Disconnect.ToString, 1, 2, EControlType.Button, -1, EControlUse.NotSpecified)
+        Call AddVSPairs(ref, False, enumActions.Connect, enumActions.Connect.ToString, 1, 1, EControlType.Button, -1, EControlUse.NotSpecified)
+        Call AddVSPairs(ref, False, enumActions.Disconnect, enumActions.Disconnect.ToString, 1, 2, EControlType.Button, -1, EControlUse.NotSpecified)
 
         hs.AddStatusGraphicToFeature(ref, New StatusGraphic("/images/HomeSeer/status/unknown.png", -9999, ""))
         hs.AddStatusGraphicToFeature(ref, New StatusGraphic("/images/HomeSeer/status/ok.png", 0, ""))

@@ -225,12 +225,12 @@ Partial Module branelorKNX
     Friend Function EncodeStep(iAction As enumActions) As Knx.Bus.Common.GroupValues.FourBit
         Dim Value4bit As Integer = 0
 
-        If iAction > -34000 Then
+        If iAction > enumActions.Step_Increase_0 Then
             ' Step actions count down from -33000 and -34000. Action -33003 sends 3. Action -34002
             ' sends 2 + 8 = 10, which sets the direction bit.
-            Value4bit = -33000 - iAction
+            Value4bit = enumActions.Step_Decrease_0 - iAction
         Else
-            Value4bit = -34000 - iAction + 8
+            Value4bit = enumActions.Step_Increase_0 - iAction + 8
         End If
         Dim DecodedValue As New Knx.Bus.Common.GroupValues.FourBit(Value4bit)
         Return DecodedValue
@@ -239,17 +239,17 @@ Partial Module branelorKNX
 
     Friend Function EncodeHVACMode(iAction As enumActions) As Byte
         ' The bus mode is the distance below -43003, so action -43004 sends mode 1.
-        Dim Value As Integer = (-43003 - iAction)
+        Dim Value As Integer = (enumActions.TStatMode_Auto - iAction)
         Return Value
     End Function
 
     Friend Function EncodeBuildingMode(iAction As enumActions) As Byte
-        Dim Value As Integer = (-44001 - iAction)
+        Dim Value As Integer = (enumActions.BuildingMode_InUse - iAction)
         Return Value
     End Function
 
     Friend Function EncodeOccupancyMode(iAction As enumActions) As Byte
-        Dim Value As Integer = (-45001 - iAction)
+        Dim Value As Integer = (enumActions.OccupancyMode_Occupied - iAction)
         Return Value
     End Function
 

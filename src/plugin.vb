@@ -241,12 +241,12 @@ Public Class plugin
 
                 ' The poll button is the control whose own value (not a range) is -99003, the
                 ' value SetIOMultiOne treats as a poll request.
-                Dim sCC = hs.GetStatusControlsByRef(fRef).Find(Function(c) Not c.IsRange AndAlso c.TargetValue = -99003)
+                Dim sCC = hs.GetStatusControlsByRef(fRef).Find(Function(c) Not c.IsRange AndAlso c.TargetValue = enumActions.Poll)
                 If pollFound Then
                     If sCC Is Nothing Then
                         Dim sc As New StatusControl(EControlType.Button)
                         sc.ControlUse = EControlUse.NotSpecified
-                        sc.TargetValue = -99003      'PollCommand
+                        sc.TargetValue = enumActions.Poll
                         sc.Label = enumActions.Poll.ToString
                         hs.AddStatusControlToFeature(fRef, sc)
 
@@ -342,15 +342,15 @@ Public Class plugin
             Dim dataType = CInt(dtp)
             ' 999998 is not a bus type. It only opens (-99001) or closes (-99002) the connection,
             ' and any other value is ignored.
-            If dataType = 999998 Then
-                If CC.ControlValue = -99001 Then
+            If dataType = enumDataPointTypes.KNX_Root Then
+                If CC.ControlValue = enumActions.Connect Then
                     KNXSetupConnection()
-                ElseIf CC.ControlValue = -99002 Then
+                ElseIf CC.ControlValue = enumActions.Disconnect Then
                     KNXCloseConnection()
                 End If
                 Return
             End If
-            Dim dpt As enumDataPointTypes = CInt(dataType)
+            Dim dpt As enumDataPointTypes = dataType
 
 
             ' Addresses are looked up by absolute value, so a negative type can still take part in
@@ -362,7 +362,7 @@ Public Class plugin
             End If
 
             ' A poll request uses the first listed type that has a group address.
-            If ControlValue = -99003 Then
+            If ControlValue = enumActions.Poll Then
                 KNXPollDevice(DC, False)
                 Return
             End If
@@ -375,14 +375,14 @@ Public Class plugin
                      enumDataPointTypes.OpenClose, enumDataPointTypes.Trigger,
                      enumDataPointTypes.Occupancy, enumDataPointTypes.WindowDoor, enumDataPointTypes.SceneAB,
                      enumDataPointTypes.ShutterBlinds, enumDataPointTypes.HeatCool
-                        If ControlValue = -11002 OrElse ControlValue = -11001 Then
+                        If ControlValue = enumActions.Binary_Off OrElse ControlValue = enumActions.Binary_On Then
                             branelorKNX.EncodeAndSend(DC, ControlValue, dpt)
                             Return
-                        ElseIf ControlValue = -11003 Then
+                        ElseIf ControlValue = enumActions.Binary_Toggle Then
                             ' For a toggle, a current value of 0 or -11002 sends On, and anything
                             ' else sends Off.
                             Dim dv = CInt(hs.GetPropertyByRef(device_ref, EProperty.Value))
-                            If dv = 0 OrElse dv = -11002 Then
+                            If dv = 0 OrElse dv = enumActions.Binary_Off Then
                                 dv = enumActions.Binary_On
                             Else
                                 dv = enumActions.Binary_Off
@@ -393,15 +393,15 @@ Public Class plugin
                     Case enumDataPointTypes.Switch_Control, enumDataPointTypes.Boolean_Control, enumDataPointTypes.Enable_Control,
                          enumDataPointTypes.Ramp_Control, enumDataPointTypes.Alarm_Control, enumDataPointTypes.Binary_Control,
                          enumDataPointTypes.Step_Control
-                        If ControlValue <= -21001 AndAlso ControlValue >= -21003 Then
+                        If ControlValue <= enumActions.Control_On AndAlso ControlValue >= enumActions.Control_Toggle Then
                             Dim NewVal As Integer
-                            If ControlValue = -21001 Then
+                            If ControlValue = enumActions.Control_On Then
                                 NewVal = enumActions.Control_On
-                            ElseIf ControlValue = -21002 Then
+                            ElseIf ControlValue = enumActions.Control_Off Then
                                 NewVal = enumActions.Control_Off
-                            ElseIf ControlValue = -21003 Then
+                            ElseIf ControlValue = enumActions.Control_Toggle Then
                                 NewVal = CInt(hs.GetPropertyByRef(device_ref, EProperty.Value))
-                                If NewVal = 0 OrElse NewVal = -21002 Then
+                                If NewVal = 0 OrElse NewVal = enumActions.Control_Off Then
                                     NewVal = enumActions.Control_On
                                 Else
                                     NewVal = enumActions.Control_Off
@@ -412,18 +412,18 @@ Public Class plugin
                         End If
 
                     Case enumDataPointTypes.Dimming_Step, enumDataPointTypes.Blinds_Step
-                        If ControlValue >= -34007 AndAlso ControlValue <= -33000 Then
+                        If ControlValue >= enumActions.Step_Increase_7 AndAlso ControlValue <= enumActions.Step_Decrease_0 Then
                             branelorKNX.EncodeAndSend(DC, ControlValue, dpt)
                             Return
                         End If
 
                     Case enumDataPointTypes.OneOctet_Building_Mode
-                        If ControlValue = -44001 OrElse ControlValue = -44002 OrElse ControlValue = -44003 Then
+                        If ControlValue = enumActions.BuildingMode_InUse OrElse ControlValue = enumActions.BuildingMode_NotUsed OrElse ControlValue = enumActions.BuildingMode_Protection Then
                             branelorKNX.EncodeAndSend(DC, ControlValue, dpt)
                             Return
                         End If
                     Case enumDataPointTypes.OneOctet_Occupancy_Mode
-                        If ControlValue = -45001 OrElse ControlValue = -45002 OrElse ControlValue = -45003 Then
+                        If ControlValue = enumActions.OccupancyMode_Occupied OrElse ControlValue = enumActions.OccupancyMode_Standby OrElse ControlValue = enumActions.OccupancyMode_NotOccupied Then
                             branelorKNX.EncodeAndSend(DC, ControlValue, dpt)
                             Return
                         End If
@@ -433,20 +433,20 @@ Public Class plugin
                     ' are sent as given. The result is clamped to -43007..-43003. For example,
                     ' current -43003 with -43002 gives -43002, which is clamped back to -43003.
                     Case enumDataPointTypes.OneOctet_HVAC_Mode
-                        If ControlValue = -43001 OrElse ControlValue = -43002 OrElse ControlValue = -43003 OrElse ControlValue = -43004 OrElse ControlValue = -43005 OrElse ControlValue = -43006 OrElse ControlValue = -43007 Then
+                        If ControlValue <= enumActions.TStatMode_Next AndAlso ControlValue >= enumActions.TStatMode_Building_Protection Then
                             Dim newvalue As Integer = -1
                             Dim currentValue As Integer = CInt(hs.GetPropertyByRef(CC.TargetRef, EProperty.Value))
                             Select Case ControlValue
-                                Case -43001
+                                Case enumActions.TStatMode_Next
                                     newvalue = currentValue - 1
-                                Case -43002
+                                Case enumActions.TStatMode_Previous
                                     newvalue = currentValue + 1
 
                                 Case Else
                                     newvalue = CInt(ControlValue)
                             End Select
-                            If newvalue > -43003 Then newvalue = -43003
-                            If newvalue < -43007 Then newvalue = -43007
+                            If newvalue > enumActions.TStatMode_Auto Then newvalue = enumActions.TStatMode_Auto
+                            If newvalue < enumActions.TStatMode_Building_Protection Then newvalue = enumActions.TStatMode_Building_Protection
                             branelorKNX.EncodeAndSend(DC, newvalue, dpt)
                             Return
                         End If
