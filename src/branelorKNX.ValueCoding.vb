@@ -69,10 +69,9 @@ Partial Module branelorKNX
 
 
     Friend Function FindDeviceGADPT(dvRef As Integer, GroupAddress As String) As Integer
-        Dim Results As New List(Of KNXGroupAddresPair)
         ' If no pair matches, the error is logged and the Integer result is Nothing, so callers
         ' receive 0.
-        Results = GroupAddressTable.FindAll(Function(c) c.dvRef = dvRef)
+        Dim Results As List(Of KNXGroupAddresPair) = GroupAddressTable.FindAll(Function(c) c.dvRef = dvRef)
         For Each item In Results
             If item.GroupAddress = GroupAddress Then
                 Return item.DPT
@@ -102,17 +101,14 @@ Partial Module branelorKNX
     End Function
 
     Friend Function DecodeScale255Value(RawValue As Integer) As Integer
-        Dim DecodedValue As Integer = Int(RawValue)
-        Return DecodedValue
+        Return RawValue
     End Function
     Friend Function DecodeUnsignedValue(RawValue As Integer) As Integer
-        Dim DecodedValue As Integer = Int(RawValue)
-        Return DecodedValue
+        Return RawValue
     End Function
 
     Friend Function DecodeSignedPercentValue(RawValueLSB As Byte) As Integer
-        Dim DecodedValue As Integer
-        DecodedValue = RawValueLSB
+        Dim DecodedValue As Integer = RawValueLSB
         If DecodedValue > 127 Then
             ' The byte is read as two's complement: 127 stays 127, 128 becomes -128 and 200
             ' becomes -56.
@@ -122,8 +118,7 @@ Partial Module branelorKNX
     End Function
 
     Friend Function DecodeSignedCountValue(RawValueLSB As Byte) As Integer
-        Dim DecodedValue As Integer
-        DecodedValue = RawValueLSB
+        Dim DecodedValue As Integer = RawValueLSB
         If DecodedValue > 127 Then
             DecodedValue = DecodedValue - 256
         End If
@@ -131,15 +126,12 @@ Partial Module branelorKNX
     End Function
 
     Friend Function DecodeUnsignedTwoOctetValue(RawValueMSB As Byte, RawValueLSB As Byte) As Integer
-        Dim DecodedValue As Integer
         ' The most significant byte comes first, so 0x01, 0x2C gives 300.
-        DecodedValue = (CInt(RawValueMSB) << 8) + RawValueLSB
-        Return DecodedValue
+        Return (CInt(RawValueMSB) << 8) + RawValueLSB
     End Function
 
     Friend Function DecodeSignedTwoOctetValue(RawValueMSB As Byte, RawValueLSB As Byte) As Integer
-        Dim DecodedValue As Integer
-        DecodedValue = (CInt(RawValueMSB) << 8) + RawValueLSB
+        Dim DecodedValue As Integer = (CInt(RawValueMSB) << 8) + RawValueLSB
         ' Two's complement: 0xFF, 0xFB gives -5.
         If DecodedValue > 32767 Then DecodedValue -= 65536
         Return DecodedValue
@@ -164,41 +156,29 @@ Partial Module branelorKNX
     End Function
 
     Friend Function DecodeTempValue(RawValueMSB As Byte, RawValueLSB As Byte) As Double
-        Dim DecodedValue As Double
-        DecodedValue = KNXMantissaDecode(RawValueMSB, RawValueLSB)
-        Return DecodedValue
+        Return KNXMantissaDecode(RawValueMSB, RawValueLSB)
     End Function
 
     Friend Function EncodeScale100Value(RawValuePercent As Integer) As Integer
-        Dim EncodedValue As Integer
         ' 50% gives 127 (127.5 truncated) and 100% gives 255.
-        EncodedValue = Int((RawValuePercent / 100) * 255)
-        Return EncodedValue
+        Return Int((RawValuePercent / 100) * 255)
     End Function
 
     Friend Function EncodeScale255Value(RawValue As Integer) As Integer
-        Dim EncodedValue As Integer
-        EncodedValue = Int(RawValue)
-        Return EncodedValue
+        Return RawValue
     End Function
 
     Friend Function EncodeScale360Value(RawValue As Integer) As Integer
-        Dim EncodedValue As Integer
         ' 180 degrees gives 127.
-        EncodedValue = Int((RawValue / 360) * 255)
-        Return EncodedValue
+        Return Int((RawValue / 360) * 255)
     End Function
 
     Friend Function DecodeAsciiValue(RawValue As Char) As Char
-        Dim DecodedValue As Char
-        DecodedValue = RawValue
-        Return DecodedValue
+        Return RawValue
     End Function
 
     Friend Function EncodeAsciiValue(RawValue As Char) As Char
-        Dim EncodedValue As Char
-        EncodedValue = RawValue
-        Return EncodedValue
+        Return RawValue
     End Function
 
     Friend Function EncodeBlindsOpen(iAction As enumActions) As Boolean
@@ -218,8 +198,7 @@ Partial Module branelorKNX
         Else
             Value2Bit = 2
         End If
-        Dim DecodedValue As New Knx.Bus.Common.GroupValues.TwoBit(Value2Bit)
-        Return DecodedValue
+        Return New Knx.Bus.Common.GroupValues.TwoBit(Value2Bit)
     End Function
 
     Friend Function EncodeStep(iAction As enumActions) As Knx.Bus.Common.GroupValues.FourBit
@@ -232,25 +211,21 @@ Partial Module branelorKNX
         Else
             Value4bit = enumActions.Step_Increase_0 - iAction + 8
         End If
-        Dim DecodedValue As New Knx.Bus.Common.GroupValues.FourBit(Value4bit)
-        Return DecodedValue
+        Return New Knx.Bus.Common.GroupValues.FourBit(Value4bit)
     End Function
 
 
     Friend Function EncodeHVACMode(iAction As enumActions) As Byte
         ' The bus mode is the distance below -43003, so action -43004 sends mode 1.
-        Dim Value As Integer = (enumActions.TStatMode_Auto - iAction)
-        Return Value
+        Return enumActions.TStatMode_Auto - iAction
     End Function
 
     Friend Function EncodeBuildingMode(iAction As enumActions) As Byte
-        Dim Value As Integer = (enumActions.BuildingMode_InUse - iAction)
-        Return Value
+        Return enumActions.BuildingMode_InUse - iAction
     End Function
 
     Friend Function EncodeOccupancyMode(iAction As enumActions) As Byte
-        Dim Value As Integer = (enumActions.OccupancyMode_Occupied - iAction)
-        Return Value
+        Return enumActions.OccupancyMode_Occupied - iAction
     End Function
 
 
@@ -266,8 +241,7 @@ Partial Module branelorKNX
                 Value4bit = Value4bit + 8
             End If
         End If
-        Dim DecodedValue As New Knx.Bus.Common.GroupValues.FourBit(Value4bit)
-        Return DecodedValue
+        Return New Knx.Bus.Common.GroupValues.FourBit(Value4bit)
     End Function
 
     Friend Function EncodeBlindsStep(iAction As enumActions, Optional DimStep As Integer = 1) As Knx.Bus.Common.GroupValues.FourBit
@@ -281,8 +255,7 @@ Partial Module branelorKNX
                 Value4bit = Value4bit + 8
             End If
         End If
-        Dim DecodedValue As New Knx.Bus.Common.GroupValues.FourBit(Value4bit)
-        Return DecodedValue
+        Return New Knx.Bus.Common.GroupValues.FourBit(Value4bit)
     End Function
 
     Friend Function DecodeDimStep(RawValue As Integer) As enumActions
@@ -330,13 +303,10 @@ Partial Module branelorKNX
 
     End Function
     Friend Function DecodeSceneValue(RawValue As Byte) As Integer
-        Dim OffOn As Boolean = True
         ' Scenes are numbered from 1 here and from 0 on the bus; bit 7 marks a learn, which gives
         ' the negative scene number, so 132 gives -5.
         Dim Scene As Integer = RawValue + 1
         If RawValue > 127 Then
-            'Turn off
-            OffOn = False
             Scene = 128 - Scene
         End If
 
@@ -371,10 +341,8 @@ Partial Module branelorKNX
         Return RawValue
     End Function
     Friend Function DecodeUnsignedFourOctet(ValueSet As Byte()) As Double
-        Dim DecodedValue As Double = 0
         ' This expects the same order as the encoder, with index 0 the most significant byte.
-        DecodedValue = (CDbl(ValueSet(0)) * (256 * 256 * 256)) + (ValueSet(1) * (256 * 256)) + (ValueSet(2) * 256) + ValueSet(3)
-        Return DecodedValue
+        Return (CDbl(ValueSet(0)) * (256 * 256 * 256)) + (ValueSet(1) * (256 * 256)) + (ValueSet(2) * 256) + ValueSet(3)
     End Function
     Friend Function EncodeSignedFourOctect(Value As Double) As Byte()
         ' Two's complement with the most significant byte first, so -5 gives FF FF FF FB.
@@ -385,10 +353,8 @@ Partial Module branelorKNX
 
 
     Friend Function DecodeSignedFourOctet(ValueSet As Byte()) As Double
-        Dim DecodedValue As Double = 0
         ' Two's complement with the most significant byte first, so FF FF FF FB gives -5.
-        DecodedValue = (CInt(ValueSet(0)) << 24) Or (CInt(ValueSet(1)) << 16) Or (CInt(ValueSet(2)) << 8) Or ValueSet(3)
-        Return DecodedValue
+        Return (CInt(ValueSet(0)) << 24) Or (CInt(ValueSet(1)) << 16) Or (CInt(ValueSet(2)) << 8) Or ValueSet(3)
     End Function
     Friend Function DecodeFloatFourOctet(ValueSet As Byte()) As Single
         'float includes a sign and 8 exponent bits, giving it a range of ±10±38, and 24 significant bits
@@ -413,14 +379,12 @@ Partial Module branelorKNX
     End Function
 
     Friend Function DecodeThreeOctet(ValueSet As Byte()) As Integer
-        Dim DecodedValue As Double = 0
         ' Index 0 is the least significant byte, so 0x70, 0x11, 0x01 gives 70000.
-        DecodedValue = ValueSet(0) + (ValueSet(1) * 256) + (ValueSet(2) * (256 * 256))
-        Return CInt(DecodedValue)
+        Return ValueSet(0) + (ValueSet(1) * 256) + (ValueSet(2) * (256 * 256))
     End Function
     Friend Function EncodeThreeOctet(Value As Integer) As Byte()
         Dim RawValue(2) As Byte
-        Dim tRawValue As Integer = Convert.ToInt32(Value)
+        Dim tRawValue As Integer = Value
 
         ' 70000 gives (2)=1, then remainder 4464 gives (1)=17 and (0)=112.
         RawValue(2) = Int(tRawValue / (256 * 256))
