@@ -35,9 +35,9 @@ Partial Module utils
         Try
             ' AddNamed returns False when the name already exists, so the entry is removed and
             ' added again to overwrite it with the new JSON.
-            If PED.AddNamed(PEDName, Newtonsoft.Json.JsonConvert.SerializeObject(PEDValue).ToString) = False Then
+            If PED.AddNamed(PEDName, Newtonsoft.Json.JsonConvert.SerializeObject(PEDValue)) = False Then
                 PED.RemoveNamed(PEDName)
-                PED.AddNamed(PEDName, Newtonsoft.Json.JsonConvert.SerializeObject(PEDValue).ToString)
+                PED.AddNamed(PEDName, Newtonsoft.Json.JsonConvert.SerializeObject(PEDValue))
             End If
         Catch ex As Exception
             Console.WriteLine("PEDAdd " & ex.Message)
@@ -48,13 +48,13 @@ Partial Module utils
             Dim PEDName = "knxpedcolor"
             ' The device's whole extra data object is read, changed and written back, so its other
             ' named entries are kept.
-            Dim PED As PlugExtraData = CType(hs.GetPropertyByRef(dvRef, EProperty.PlugExtraData), PlugExtraData)
+            Dim PED As PlugExtraData = hs.GetPropertyByRef(dvRef, EProperty.PlugExtraData)
 
             If PED Is Nothing Then PED = New PlugExtraData
             ' Add the new property
-            If PED.AddNamed(PEDName, Newtonsoft.Json.JsonConvert.SerializeObject(PEDValue).ToString) = False Then
+            If PED.AddNamed(PEDName, Newtonsoft.Json.JsonConvert.SerializeObject(PEDValue)) = False Then
                 PED.RemoveNamed(PEDName)
-                PED.AddNamed(PEDName, Newtonsoft.Json.JsonConvert.SerializeObject(PEDValue).ToString) ' string is the safest baseline, as per the SDK
+                PED.AddNamed(PEDName, Newtonsoft.Json.JsonConvert.SerializeObject(PEDValue)) ' string is the safest baseline, as per the SDK
             End If
             hs.UpdatePropertyByRef(dvRef, EProperty.PlugExtraData, PED)
         Catch ex As Exception
@@ -68,16 +68,11 @@ Partial Module utils
 
         Try
             Dim PEDName = "knxpedcolor"
-            Dim tmp As Hashtable() = Nothing
-
-            Dim PED As PlugExtraData = CType(hs.GetPropertyByRef(dvRef, EProperty.PlugExtraData), PlugExtraData)
+            Dim PED As PlugExtraData = hs.GetPropertyByRef(dvRef, EProperty.PlugExtraData)
             If PED Is Nothing Then Return Nothing
             If PED.NamedCount = 0 Then Return Nothing
             Dim value As String = PED.Item(PEDName)
-
-            Dim settings As New Newtonsoft.Json.JsonSerializerSettings()
-            tmp = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Hashtable())(value, settings)
-            Return tmp
+            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of Hashtable())(value)
         Catch ex As Exception
             Console.WriteLine("PEDGetColor " & ex.Message)
             Return Nothing
@@ -91,13 +86,13 @@ Partial Module utils
     Public Sub PEDAddScale(dvRef As Integer, PEDValue As KNXScale)
         Try
             Dim PEDName = "knxpedscale"
-            Dim PED As PlugExtraData = CType(hs.GetPropertyByRef(dvRef, EProperty.PlugExtraData), PlugExtraData)
+            Dim PED As PlugExtraData = hs.GetPropertyByRef(dvRef, EProperty.PlugExtraData)
 
             If PED Is Nothing Then PED = New PlugExtraData
             ' Add the new property
-            If PED.AddNamed(PEDName, Newtonsoft.Json.JsonConvert.SerializeObject(PEDValue).ToString) = False Then
+            If PED.AddNamed(PEDName, Newtonsoft.Json.JsonConvert.SerializeObject(PEDValue)) = False Then
                 PED.RemoveNamed(PEDName)
-                PED.AddNamed(PEDName, Newtonsoft.Json.JsonConvert.SerializeObject(PEDValue).ToString) ' string is the safest baseline, as per the SDK
+                PED.AddNamed(PEDName, Newtonsoft.Json.JsonConvert.SerializeObject(PEDValue)) ' string is the safest baseline, as per the SDK
             End If
             hs.UpdatePropertyByRef(dvRef, EProperty.PlugExtraData, PED)
         Catch ex As Exception
@@ -112,16 +107,11 @@ Partial Module utils
 
         Try
             Dim PEDName = "knxpedscale"
-            Dim tmp As KNXScale
-
-            Dim PED As PlugExtraData = CType(hs.GetPropertyByRef(dvRef, EProperty.PlugExtraData), PlugExtraData)
+            Dim PED As PlugExtraData = hs.GetPropertyByRef(dvRef, EProperty.PlugExtraData)
             If PED Is Nothing Then Return New KNXScale
             If PED.NamedCount = 0 Then Return New KNXScale
             Dim value As String = PED.Item(PEDName)
-
-            Dim settings As New Newtonsoft.Json.JsonSerializerSettings()
-            tmp = Newtonsoft.Json.JsonConvert.DeserializeObject(Of KNXScale)(value, settings)
-            Return tmp
+            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of KNXScale)(value)
         Catch ex As Exception
             Return New KNXScale
         End Try
@@ -137,10 +127,7 @@ Partial Module utils
             If PED Is Nothing Then Return Nothing
             If PED.NamedCount = 0 Then Return Nothing
             Dim value As String = PED.Item(PEDName)
-
-            Dim settings As New Newtonsoft.Json.JsonSerializerSettings()
-            Dim yourObject = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of KNXGroupAddresPair))(value, settings)
-            Return yourObject
+            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of KNXGroupAddresPair))(value)
         Catch ex As Exception
             Console.WriteLine("PEDGet " & ex.Message)
             Return Nothing

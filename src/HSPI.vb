@@ -43,8 +43,7 @@ Public Class HSPI
                         qs.Add(parms(0), parms(1))
                     End If
                 End If
-                Dim sRes As String = PagePreLoad(parms(0), qs)
-                Return sRes
+                Return PagePreLoad(parms(0), qs)
             Else
                 ' An argument count or type mismatch throws, and that is logged and returns
                 ' Nothing.

@@ -24,16 +24,14 @@ Partial Module branelorKNX
         Dim iRef As Integer = -1
 
         Try
-            Dim oGA As KNXGroupAddresPair = New KNXGroupAddresPair
             ' Find returns the first entry with this address, so a duplicate address only ever
             ' updates the first device. It returns Nothing when there is no match, and then
             ' nothing is updated.
-            oGA = GroupAddressTable.Find(Function(x) x.GroupAddress = KNXGroupAddress)
+            Dim oGA As KNXGroupAddresPair = GroupAddressTable.Find(Function(x) x.GroupAddress = KNXGroupAddress)
 
             If oGA IsNot Nothing Then
-                Dim oFeature As HsFeature = Nothing
                 iRef = oGA.dvRef
-                oFeature = hs.GetFeatureByRef(iRef)
+                Dim oFeature As HsFeature = hs.GetFeatureByRef(iRef)
 
                 If oFeature IsNot Nothing Then
                     Dim oTypeInfo As TypeInfo = hs.GetPropertyByRef(oFeature.Ref, EProperty.DeviceType)
@@ -390,7 +388,7 @@ Partial Module branelorKNX
         WriteLog("branelorKNX DEBUG", "==============FINISH=================", 5, False)
 
         ' The result is ignored. Failures are only visible in the log.
-        Dim bRes = UpdateHSDevice(Data.Value, Data.Address.ToString)
+        UpdateHSDevice(Data.Value, Data.Address.ToString)
 
     End Sub
 
@@ -424,7 +422,7 @@ Partial Module branelorKNX
 
         If Data.IsResponse Then
             'ONly update the devices on response, not for reads!
-            Dim bRes = UpdateHSDevice(Data.Value, Data.Address.ToString)
+            UpdateHSDevice(Data.Value, Data.Address.ToString)
         End If
 
     End Sub

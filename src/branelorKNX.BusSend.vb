@@ -152,9 +152,6 @@ Partial Module branelorKNX
 
     Public Function KNXPollDevice(ByVal KNXGroupAddress As String, Optional ByVal WarnOnError As Boolean = True) As EPollResponse
         Dim sngValue As Double = 0
-        Dim Priority As Priority = 3
-        Dim RetryCount As UInteger = 0
-        Dim GroupValue As GroupValue
 
         'GAPoll is currently only called during initialization.  Set logging to simple category so it only shows when debugging code.
         WriteLog("branelorKNX DEBUG", "Starting Poll of Group Address " & KNXGroupAddress, 5, False)
@@ -166,8 +163,8 @@ Partial Module branelorKNX
                 WriteLog("branelorKNX DEBUG", "GroupAddress for Read exists, sending Read on KNX bus", 3, False)
                 ' Any exception from the read or from updating the device ends in the Catch and
                 ' returns ErrorContacting.
-                GroupValue = KNXBus.ReadValue(KNXGroupAddress, Priority, 500)
-                Dim ReturnValue As Boolean = UpdateHSDevice(GroupValue, KNXGroupAddress, sngValue)
+                Dim GroupValue As GroupValue = KNXBus.ReadValue(KNXGroupAddress, Knx.Bus.Common.Priority.Low, 500)
+                UpdateHSDevice(GroupValue, KNXGroupAddress, sngValue)
                 WriteLog("branelorKNX DEBUG", "Bus returned: " & sngValue.ToString, 3, False)
             Catch e As Exception
                 ' WarnOnError only chooses the log level, 0 or 5. The result returned is the same
@@ -346,10 +343,9 @@ Partial Module branelorKNX
     End Function
 
     Friend Function DPTtoType(ByVal sDPT As String) As enumDataPointTypes
-        Dim DPTelements() As String
         ' A string such as "9-2" becomes 9002. A bare main type such as "9" gets subtype 1 and
         ' becomes 9001. Parts after the second are ignored.
-        DPTelements = sDPT.Split("-")
+        Dim DPTelements() As String = sDPT.Split("-")
         'determine if DPT is defined or uses the simplified main type
         If DPTelements.Length = 1 Then
             ' This grows the array to two elements so that index 1 exists for the default subtype.
@@ -420,7 +416,7 @@ Partial Module branelorKNX
             Dim q As Double = v * (1D - s * f)
             Dim t As Double = v * (1D - s * (1D - f))
 
-            Select Case (CInt(hi))
+            Select Case CInt(hi)
                 Case 0
                     r = v
                     g = t
@@ -468,13 +464,13 @@ Partial Module branelorKNX
                 If r < 0.0118 Then
                     r = 0.0118
                 End If
-            ElseIf 1 = maxi Then
+            ElseIf maxi = 1 Then
                 If g < 0.0118 Then
                     g = 0.0118
                 End If
-            ElseIf 2 = (maxi) Then
+            ElseIf maxi = 2 Then
                 If b < 0.0118 Then
-                    b = 0.0118000004440546
+                    b = 0.0118
                 End If
             End If
         End If

@@ -101,10 +101,9 @@ Partial Module branelorKNX
 
     Friend Sub NumberType(iRef As Integer, nMin As Double, nMax As Double)
 
-        Dim KNXsc As New KNXScale
-        ' The scale stored with the feature replaces the new object. An empty Minimum or Maximum
-        ' falls back to nMin or nMax, and only then is the scale written back.
-        KNXsc = PEDGetScale(iRef)
+        ' An empty Minimum or Maximum of the scale stored with the feature falls back to nMin or
+        ' nMax, and only then is the scale written back.
+        Dim KNXsc As KNXScale = PEDGetScale(iRef)
         Dim SetupScale As Boolean = False
         Dim vMin As Double
         Dim vMax As Double
@@ -317,8 +316,7 @@ Partial Module branelorKNX
         ' will quickly sense this and return Nothing.
         '
         Try
-            Dim hsFeature As HomeSeer.PluginSdk.Devices.HsFeature = Nothing
-            hsFeature = hs.GetFeatureByRef(dvRef)
+            Dim hsFeature As HomeSeer.PluginSdk.Devices.HsFeature = hs.GetFeatureByRef(dvRef)
             If hsFeature Is Nothing Then
                 WriteLog("branelorKNX ERROR", "Feature Ref " & dvRef.ToString & " appears to no longer exists as a feature so unable to get configured data from PED", 0, False)
                 Return Nothing
@@ -339,9 +337,7 @@ Partial Module branelorKNX
                             If ped Is Nothing Then
                                 Return Nothing
                             End If
-                            Dim PEDData As New List(Of KNXGroupAddresPair)
-                            PEDData = PEDGet(ped, PEDName)
-                            Return PEDData
+                            Return PEDGet(ped, PEDName)
                         End If
                     End If
                 End If
@@ -366,10 +362,8 @@ Partial Module branelorKNX
             Dim dvArray As List(Of Integer) = hs.GetRefsByInterface(IFACE_NAME, False)
             For Each dvRef As Integer In dvArray
 
-                Dim PEDData As New List(Of KNXGroupAddresPair)
-
                 Try
-                    PEDData = PullPEDData(dvRef)
+                    Dim PEDData As List(Of KNXGroupAddresPair) = PullPEDData(dvRef)
                     If Not PEDData Is Nothing Then
                         For Each ap As KNXGroupAddresPair In PEDData
                             If Not ap Is Nothing Then
@@ -476,10 +470,9 @@ Partial Module branelorKNX
     End Function
 
     Friend Function FindDeviceGroupAddress(dvRef As Integer, Action As enumKNXActions, Optional Polling As Boolean = False) As String
-        Dim ap As New List(Of KNXGroupAddresPair)
-        ap = GroupAddressTable.FindAll(Function(m As KNXGroupAddresPair)
-                                           Return dvRef = m.dvRef
-                                       End Function)
+        Dim ap As List(Of KNXGroupAddresPair) = GroupAddressTable.FindAll(Function(m As KNXGroupAddresPair)
+                                                                              Return dvRef = m.dvRef
+                                                                          End Function)
         For Each r As KNXGroupAddresPair In ap
             ' Comparing absolute values lets a pair stored with a negative (polled) Action still
             ' match. The first match in table order wins.

@@ -20,14 +20,12 @@ Partial Module branelorKNX
         Dim hsTI As New TypeInfo
         Dim bSetupInterface As Boolean = True
 
-        Dim AssociatedInterface As String = ""
         ' There is one slot per pair, indexed by i. A pair with no group address leaves its slot
         ' Nothing, and Join turns that into an empty entry. Count 0 gives an empty array; a
         ' Nothing list fails here.
         Dim DeviceSubType(ActionPairs.Count - 1)
 
         Dim dRef As Integer = -1
-        Dim firstTypeInitialized As Boolean = True
         Dim AP As KNXGroupAddresPair = Nothing
         Dim i As Integer = -1
         ' i counts every pair, including ones skipped for having no group address, so each slot

@@ -59,9 +59,8 @@ Partial Module branelorKNX
                 For Each dv As Integer In dvlist
                     Dim tmpPed As PlugExtraData = hs.GetPropertyByRef(dv, EProperty.PlugExtraData)
                     If tmpPed IsNot Nothing AndAlso tmpPed.NamedCount > 0 Then
-                        Dim tmpList As New List(Of KNXGroupAddresPair)
                         'This code assumes that there is just one version of the group address list,
-                        tmpList = HS3PEDGet(tmpPed, "izknxped")
+                        Dim tmpList As List(Of KNXGroupAddresPair) = HS3PEDGet(tmpPed, "izknxped")
                         ' A list that can't be read is left where it is, with the device unchanged
                         If tmpList Is Nothing Then Continue For
 
@@ -142,8 +141,7 @@ Partial Module branelorKNX
                 If RootFound = False Then CreateKNXRootDevice()
 
                 ' Poll all devices that are engaged in automatic polling (as determined by the user-specified flag)
-                Dim PollList As New List(Of KNXGroupAddresPair)
-                PollList = GroupAddressTable.FindAll(Function(p) p.PollMe = True)
+                Dim PollList As List(Of KNXGroupAddresPair) = GroupAddressTable.FindAll(Function(p) p.PollMe = True)
                 ' for each of them, issue a knx request telegram
                 For Each p In PollList
                     KNXPollDevice(p.GroupAddress, False)
@@ -285,7 +283,6 @@ Partial Module branelorKNX
                 slash = "\"
             End If
             Dim blank As GAXML
-            blank = Nothing
             blank.Name = ""
             blank.DPT = ""
             GAXMLDictionary = New SortedDictionary(Of String, GAXML)

@@ -99,8 +99,7 @@ Public Class plugin
                 '**************************************************************************************************
                 'This section gets a list of the Plugin Defined Actions for this specific Feature. Store in colDevicePairs
                 '**************************************************************************************************
-                Dim colDevicePairs As New List(Of KNXGroupAddresPair)
-                colDevicePairs = PEDGet(PlugExtraData, PEDName)
+                Dim colDevicePairs As List(Of KNXGroupAddresPair) = PEDGet(PlugExtraData, PEDName)
 
                 ' A feature with no saved pairs still gets one placeholder row, so every feature
                 ' shows at least one editable address.
@@ -203,8 +202,7 @@ Public Class plugin
         Try
 
             For Each fRef As Integer In colFeatures
-                Dim colDevicePairs As New List(Of KNXGroupAddresPair)
-                colDevicePairs = ExtractActionPairs(fRef, colData)
+                Dim colDevicePairs As List(Of KNXGroupAddresPair) = ExtractActionPairs(fRef, colData)
 
                 ' Two pairs with the same group address make Distinct return fewer items, and the
                 ' whole change is rejected.
@@ -281,16 +279,13 @@ Public Class plugin
     Private Sub SetIOMultiOne(CC As HomeSeer.PluginSdk.Devices.Controls.ControlEvent)
         Dim ControlValue As Double
         Dim DC As String = ""
-        Dim device_ref As Integer = -1
-
-        device_ref = CC.TargetRef
+        Dim device_ref As Integer = CC.TargetRef
 
         ' CInt rounds to the nearest integer, with halves going to the even number. Branches that
         ' need the raw value read CC.ControlValue directly.
         ControlValue = CInt(CC.ControlValue)
 
-        Dim typeInfo As New TypeInfo
-        typeInfo = hs.GetPropertyByRef(device_ref, EProperty.DeviceType)
+        Dim typeInfo As TypeInfo = hs.GetPropertyByRef(device_ref, EProperty.DeviceType)
         ' SubTypeDescription holds IFACE_NAME, one separator character, and then a
         ' semicolon-separated list of data point types.
         Dim dptString = typeInfo.SubTypeDescription.Substring(utils.IFACE_NAME.Length() + 1)
@@ -312,9 +307,8 @@ Public Class plugin
                     If dataType < 0 Then
                         Continue For
                     End If
-                    Dim GA As String = arrHandI(indx).Keys.Cast(Of String)().First()
-                    GArr(cnt) = GA
-                    DPTArr(cnt) = CInt(dataType)
+                    GArr(cnt) = arrHandI(indx).Keys.Cast(Of String)().First()
+                    DPTArr(cnt) = dataType
                     cnt += 1
 
                 Next
@@ -672,8 +666,7 @@ Public Class plugin
     ''' Only the first pair marked PollMe is polled. If no pair is marked, Ignore is returned.
     ''' </summary>
     Public Function UpdateStatusNow(devOrFeatRef As Integer) As EPollResponse
-        Dim colFeatures As New List(Of KNXGroupAddresPair)
-        colFeatures = GroupAddressTable.FindAll(Function(x) x.dvRef = devOrFeatRef)
+        Dim colFeatures As List(Of KNXGroupAddresPair) = GroupAddressTable.FindAll(Function(x) x.dvRef = devOrFeatRef)
 
         For Each fpair As KNXGroupAddresPair In colFeatures
             If fpair.PollMe Then
