@@ -151,7 +151,7 @@ Partial Module branelorKNX
     End Sub
 
     Public Function KNXPollDevice(ByVal KNXGroupAddress As String, Optional ByVal WarnOnError As Boolean = True) As EPollResponse
-        Dim sngValue As Double = 0
+        Dim DecodedValue As Double = 0
 
         'GAPoll is currently only called during initialization.  Set logging to simple category so it only shows when debugging code.
         WriteLog("branelorKNX DEBUG", "Starting Poll of Group Address " & KNXGroupAddress, 5, False)
@@ -164,8 +164,8 @@ Partial Module branelorKNX
                 ' Any exception from the read or from updating the device ends in the Catch and
                 ' returns ErrorContacting.
                 Dim GroupValue As GroupValue = KNXBus.ReadValue(KNXGroupAddress, Knx.Bus.Common.Priority.Low, 500)
-                UpdateHSDevice(GroupValue, KNXGroupAddress, sngValue)
-                WriteLog("branelorKNX DEBUG", "Bus returned: " & sngValue.ToString, 3, False)
+                UpdateHSDevice(GroupValue, KNXGroupAddress, DecodedValue)
+                WriteLog("branelorKNX DEBUG", "Bus returned: " & DecodedValue.ToString, 3, False)
             Catch e As Exception
                 ' WarnOnError only chooses the log level, 0 or 5. The result returned is the same
                 ' either way.
@@ -277,16 +277,16 @@ Partial Module branelorKNX
                 ' Value is seconds since midnight. For example, 45296 gives 12 h, 34 min and 56 s.
                 ' A Value of 86400 or more gives 24 hours or more, and hours above 31 spill into
                 ' the day-of-week bits.
-                Dim HoursMinSec As Integer = Fix(Value / 3600)
-                Dim MinSec As Integer = Fix((Value - HoursMinSec * 60 * 60) / 60)
-                Dim Sec As Integer = Value Mod 60
+                Dim Hours As Integer = Fix(Value / 3600)
+                Dim Minutes As Integer = Fix((Value - Hours * 60 * 60) / 60)
+                Dim Seconds As Integer = Value Mod 60
                 Dim DayOfWeek As Integer = Now.DayOfWeek
                 ' .NET numbers Sunday as 0. Mapping it to 7 gives Monday=1 to Sunday=7, which fits
                 ' in three bits.
                 If DayOfWeek = 0 Then DayOfWeek = 7
                 ' Bits 0–4 hold the hour, bits 5–7 the day, bits 8–15 the minutes and bits 16–23
                 ' the seconds, before EncodeThreeOctet.
-                Dim KNXtime As Integer = (Sec << 16) + (MinSec << 8) + (DayOfWeek << 5) + HoursMinSec
+                Dim KNXtime As Integer = (Seconds << 16) + (Minutes << 8) + (DayOfWeek << 5) + Hours
                 KNXSendThreeOctet(GroupAddress, KNXtime, 3)
 
             Case enumDataPointTypes.ThreeOctet_Date
@@ -386,15 +386,15 @@ Partial Module branelorKNX
     ''' colour packed as 0xRRGGBB and returned as a Double. For example, (0, 100, 100) gives
     ''' 255,0,0, which is 16711680.
     ''' </summary>
-    Public Function HSBtoRGB(ByVal arrS As Double()) As Double
+    Public Function HSBtoRGB(ByVal arrHSB As Double()) As Double
         Dim r, g, b, h, s, v As Double
         Dim tr, tg, tb As Integer
         tr = 0
         tg = 0
         tb = 0
-        h = arrS(0) / 360
-        s = arrS(1) * 0.01
-        v = arrS(2) * 0.01
+        h = arrHSB(0) / 360
+        s = arrHSB(1) * 0.01
+        v = arrHSB(2) * 0.01
 
         If s = 0 Then
             ' achromatic (grey)

@@ -278,7 +278,7 @@ Public Class plugin
 
     Private Sub SetIOMultiOne(CC As HomeSeer.PluginSdk.Devices.Controls.ControlEvent)
         Dim ControlValue As Double
-        Dim DC As String = ""
+        Dim GroupAddress As String = ""
         Dim device_ref As Integer = CC.TargetRef
 
         ' CInt rounds to the nearest integer, with halves going to the even number. Branches that
@@ -293,8 +293,8 @@ Public Class plugin
         ' Six types plus six saved color entries select the color path. Otherwise the general
         ' loops below handle the command.
         If dpts.Length = 6 Then
-            Dim arrHandI = PEDGetColor(device_ref)
-            If arrHandI IsNot Nothing AndAlso arrHandI.Length = 6 Then
+            Dim colorTables = PEDGetColor(device_ref)
+            If colorTables IsNot Nothing AndAlso colorTables.Length = 6 Then
                 Dim GArr(2) As String
                 Dim DPTArr(2) As enumDataPointTypes
                 Dim cnt = 0
@@ -307,7 +307,7 @@ Public Class plugin
                     If dataType < 0 Then
                         Continue For
                     End If
-                    GArr(cnt) = arrHandI(indx).Keys.Cast(Of String)().First()
+                    GArr(cnt) = colorTables(indx).Keys.Cast(Of String)().First()
                     DPTArr(cnt) = dataType
                     cnt += 1
 
@@ -349,15 +349,15 @@ Public Class plugin
 
             ' Addresses are looked up by absolute value, so a negative type can still take part in
             ' a poll. The Select below only handles positive types.
-            DC = branelorKNX.FindDeviceGroupAddress(device_ref, Math.Abs(dataType), False)
-            If DC = "" Then
+            GroupAddress = branelorKNX.FindDeviceGroupAddress(device_ref, Math.Abs(dataType), False)
+            If GroupAddress = "" Then
 
                 Continue For
             End If
 
             ' A poll request uses the first listed type that has a group address.
             If ControlValue = enumActions.Poll Then
-                KNXPollDevice(DC, False)
+                KNXPollDevice(GroupAddress, False)
                 Return
             End If
 
@@ -370,7 +370,7 @@ Public Class plugin
                      enumDataPointTypes.Occupancy, enumDataPointTypes.WindowDoor, enumDataPointTypes.SceneAB,
                      enumDataPointTypes.ShutterBlinds, enumDataPointTypes.HeatCool
                         If ControlValue = enumActions.Binary_Off OrElse ControlValue = enumActions.Binary_On Then
-                            branelorKNX.EncodeAndSend(DC, ControlValue, dpt)
+                            branelorKNX.EncodeAndSend(GroupAddress, ControlValue, dpt)
                             Return
                         ElseIf ControlValue = enumActions.Binary_Toggle Then
                             ' For a toggle, a current value of 0 or -11002 sends On, and anything
@@ -381,7 +381,7 @@ Public Class plugin
                             Else
                                 dv = enumActions.Binary_Off
                             End If
-                            branelorKNX.EncodeAndSend(DC, dv, dpt)
+                            branelorKNX.EncodeAndSend(GroupAddress, dv, dpt)
                             Return
                         End If
                     Case enumDataPointTypes.Switch_Control, enumDataPointTypes.Boolean_Control, enumDataPointTypes.Enable_Control,
@@ -401,24 +401,24 @@ Public Class plugin
                                     NewVal = enumActions.Control_Off
                                 End If
                             End If
-                            branelorKNX.EncodeAndSend(DC, NewVal, dpt)
+                            branelorKNX.EncodeAndSend(GroupAddress, NewVal, dpt)
                             Return
                         End If
 
                     Case enumDataPointTypes.Dimming_Step, enumDataPointTypes.Blinds_Step
                         If ControlValue >= enumActions.Step_Increase_7 AndAlso ControlValue <= enumActions.Step_Decrease_0 Then
-                            branelorKNX.EncodeAndSend(DC, ControlValue, dpt)
+                            branelorKNX.EncodeAndSend(GroupAddress, ControlValue, dpt)
                             Return
                         End If
 
                     Case enumDataPointTypes.OneOctet_Building_Mode
                         If ControlValue = enumActions.BuildingMode_InUse OrElse ControlValue = enumActions.BuildingMode_NotUsed OrElse ControlValue = enumActions.BuildingMode_Protection Then
-                            branelorKNX.EncodeAndSend(DC, ControlValue, dpt)
+                            branelorKNX.EncodeAndSend(GroupAddress, ControlValue, dpt)
                             Return
                         End If
                     Case enumDataPointTypes.OneOctet_Occupancy_Mode
                         If ControlValue = enumActions.OccupancyMode_Occupied OrElse ControlValue = enumActions.OccupancyMode_Standby OrElse ControlValue = enumActions.OccupancyMode_NotOccupied Then
-                            branelorKNX.EncodeAndSend(DC, ControlValue, dpt)
+                            branelorKNX.EncodeAndSend(GroupAddress, ControlValue, dpt)
                             Return
                         End If
 
@@ -441,35 +441,35 @@ Public Class plugin
                             End Select
                             If newvalue > enumActions.TStatMode_Auto Then newvalue = enumActions.TStatMode_Auto
                             If newvalue < enumActions.TStatMode_Building_Protection Then newvalue = enumActions.TStatMode_Building_Protection
-                            branelorKNX.EncodeAndSend(DC, newvalue, dpt)
+                            branelorKNX.EncodeAndSend(GroupAddress, newvalue, dpt)
                             Return
                         End If
 
 
                     Case enumDataPointTypes.OneOctet_Scale100, enumDataPointTypes.OneOctet_Scale360, enumDataPointTypes.OneOctet_Scale255, enumDataPointTypes.OneOctet_Unscaled
-                        branelorKNX.EncodeAndSend(DC, CC.ControlValue, dpt)
+                        branelorKNX.EncodeAndSend(GroupAddress, CC.ControlValue, dpt)
                         Return
                     Case enumDataPointTypes.OneOctet_Signed_Percent, enumDataPointTypes.OneOctet_StatusWithMode
-                        branelorKNX.EncodeAndSend(DC, CC.ControlValue, dpt)
+                        branelorKNX.EncodeAndSend(GroupAddress, CC.ControlValue, dpt)
                         Return
                     Case enumDataPointTypes.TwoOctet_Unsigned
-                        branelorKNX.EncodeAndSend(DC, CC.ControlValue, dpt)
+                        branelorKNX.EncodeAndSend(GroupAddress, CC.ControlValue, dpt)
                         Return
 
                     Case enumDataPointTypes.TwoOctet_Signed
-                        branelorKNX.EncodeAndSend(DC, CC.ControlValue, dpt)
+                        branelorKNX.EncodeAndSend(GroupAddress, CC.ControlValue, dpt)
                         Return
 
                     Case enumDataPointTypes.FourOctet_Unsigned
-                        branelorKNX.EncodeAndSend(DC, CC.ControlValue, dpt)
+                        branelorKNX.EncodeAndSend(GroupAddress, CC.ControlValue, dpt)
                         Return
 
                     Case enumDataPointTypes.FourOctet_Signed
-                        branelorKNX.EncodeAndSend(DC, CC.ControlValue, dpt)
+                        branelorKNX.EncodeAndSend(GroupAddress, CC.ControlValue, dpt)
                         Return
 
                     Case 14000 To 14079
-                        branelorKNX.EncodeAndSend(DC, CC.ControlValue, dpt)
+                        branelorKNX.EncodeAndSend(GroupAddress, CC.ControlValue, dpt)
                         Return
 
                     ' If no branch matched, the loop moves on to the next listed type, and after
@@ -492,39 +492,39 @@ Public Class plugin
             If Not (IsNumeric(dataType)) Then Continue For
             Dim dpt As enumDataPointTypes = CInt(dataType)
             If dpt > 0 Then
-                DC = branelorKNX.FindDeviceGroupAddress(device_ref, CInt(dataType), False)
-                If Not DC = "" Then
+                GroupAddress = branelorKNX.FindDeviceGroupAddress(device_ref, CInt(dataType), False)
+                If Not GroupAddress = "" Then
                     Select Case dpt
                         ' Text types send the value first and then the text the user gave.
                         Case 4001, 4002, 16000, 16001
-                            branelorKNX.EncodeAndSend(DC, ControlValue, dpt)
-                            branelorKNX.EncodeAndSendText(DC, CC.ControlString, dpt)
+                            branelorKNX.EncodeAndSend(GroupAddress, ControlValue, dpt)
+                            branelorKNX.EncodeAndSendText(GroupAddress, CC.ControlString, dpt)
                             Return
                         Case 17001
                             ' Scene values 1..64 and -64..-1 are encoded with the flag True or
                             ' False for the sign. A value outside both ranges sends nothing for
                             ' this type and moves on to the next.
                             If ControlValue >= 1 AndAlso ControlValue <= 64 Then
-                                KNXSendByte(DC, branelorKNX.EncodeSceneValue(ControlValue, True), Knx.Bus.Common.Priority.Low)
+                                KNXSendByte(GroupAddress, branelorKNX.EncodeSceneValue(ControlValue, True), Knx.Bus.Common.Priority.Low)
                                 Return
                             ElseIf ControlValue >= -64 AndAlso ControlValue <= -1 Then
-                                KNXSendByte(DC, branelorKNX.EncodeSceneValue(ControlValue, False), Knx.Bus.Common.Priority.Low)
+                                KNXSendByte(GroupAddress, branelorKNX.EncodeSceneValue(ControlValue, False), Knx.Bus.Common.Priority.Low)
                                 Return
                             End If
 
                         Case 18001
                             If ControlValue >= 1 AndAlso ControlValue <= 64 Then
-                                KNXSendByte(DC, branelorKNX.EncodeSceneValue(ControlValue, True), Knx.Bus.Common.Priority.Low)
+                                KNXSendByte(GroupAddress, branelorKNX.EncodeSceneValue(ControlValue, True), Knx.Bus.Common.Priority.Low)
                                 Return
                             ElseIf ControlValue >= -64 AndAlso ControlValue <= -1 Then
-                                KNXSendByte(DC, branelorKNX.EncodeSceneValue(ControlValue, False), Knx.Bus.Common.Priority.Low)
+                                KNXSendByte(GroupAddress, branelorKNX.EncodeSceneValue(ControlValue, False), Knx.Bus.Common.Priority.Low)
                                 Return
                             End If
 
                         ' Any other type, including a switch type whose value matched no branch
                         ' above, is sent raw.
                         Case Else
-                            branelorKNX.EncodeAndSend(DC, CC.ControlValue, dpt)
+                            branelorKNX.EncodeAndSend(GroupAddress, CC.ControlValue, dpt)
                             Return
                     End Select
                 End If

@@ -11,7 +11,7 @@ Partial Module utils
     Public CurrentPage
     Public plugin As New HSPI
     Public IFACE_NAME As String = "branelorKNX"
-    Public knxXMLlist As New Dictionary(Of String, knxMML)
+    Public knxXMLlist As New Dictionary(Of String, knxXML)
     Public Instance As String = ""
     Public bShutDown As Boolean = False
 
@@ -22,7 +22,7 @@ Partial Module utils
     Public gEXEPath As String = IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory)
     Public IniFileName As String = IFACE_NAME & ".ini"
 
-    Public Structure knxMML
+    Public Structure knxXML
         Public GroupName As String
         Public GroupAddress As String
         Public DPT As String
