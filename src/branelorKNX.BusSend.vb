@@ -38,10 +38,10 @@ Partial Module branelorKNX
             End If
             ' The handlers are attached before Connect, so events raised while connecting reach
             ' them.
-            AddHandler KNXBus.StateChanged, New System.Action(Of BusConnectionStatus)(AddressOf KNXStateChangeEvent)
-            AddHandler KNXBus.GroupValueReceived, New System.Action(Of Knx.Bus.Common.GroupValueEventArgs)(AddressOf GroupValueReceivedEvent)
-            AddHandler KNXBus.GroupValueReadReceived, New System.Action(Of Knx.Bus.Common.GroupValueEventArgs)(AddressOf GroupValueReadReceivedEvent)
-            AddHandler KNXBus.LocalInterfaceAddressChanged, New System.Action(Of Knx.Bus.Common.IndividualAddress)(AddressOf LocalInterfaceAddressChangedEvent)
+            AddHandler KNXBus.StateChanged, AddressOf KNXStateChangeEvent
+            AddHandler KNXBus.GroupValueReceived, AddressOf GroupValueReceivedEvent
+            AddHandler KNXBus.GroupValueReadReceived, AddressOf GroupValueReadReceivedEvent
+            AddHandler KNXBus.LocalInterfaceAddressChanged, AddressOf LocalInterfaceAddressChangedEvent
             KNXBus.Connect()
 
         Catch ex As Exception
@@ -56,10 +56,10 @@ Partial Module branelorKNX
             KNXBus.Disconnect()
             ' RemoveHandler with a new delegate for the same method detaches the one added in
             ' KNXSetupConnection.
-            RemoveHandler KNXBus.StateChanged, New System.Action(Of BusConnectionStatus)(AddressOf KNXStateChangeEvent)
-            RemoveHandler KNXBus.GroupValueReceived, New System.Action(Of Knx.Bus.Common.GroupValueEventArgs)(AddressOf GroupValueReceivedEvent)
-            RemoveHandler KNXBus.GroupValueReadReceived, New System.Action(Of Knx.Bus.Common.GroupValueEventArgs)(AddressOf GroupValueReadReceivedEvent)
-            RemoveHandler KNXBus.LocalInterfaceAddressChanged, New System.Action(Of Knx.Bus.Common.IndividualAddress)(AddressOf LocalInterfaceAddressChangedEvent)
+            RemoveHandler KNXBus.StateChanged, AddressOf KNXStateChangeEvent
+            RemoveHandler KNXBus.GroupValueReceived, AddressOf GroupValueReceivedEvent
+            RemoveHandler KNXBus.GroupValueReadReceived, AddressOf GroupValueReadReceivedEvent
+            RemoveHandler KNXBus.LocalInterfaceAddressChanged, AddressOf LocalInterfaceAddressChangedEvent
 
         Catch ex As Exception
             WriteLog("branelorKNX ERROR", "Problem closing KNX Tunnel. Error message: " & ex.Message, 0, False)
