@@ -1,5 +1,4 @@
 Imports System.Runtime.Serialization.Formatters
-Imports System.Threading.Thread
 Imports Newtonsoft.Json
 Imports Knx.Falcon.Sdk
 Imports Knx.Bus.Common
@@ -71,7 +70,7 @@ Partial Module branelorKNX
     ''' Every send helper catches any exception and only logs it. The caller gets no sign that the
     ''' write failed, including when KNXBus is still Nothing.
     ''' </summary>
-    Friend Sub KNXSendDoubleByte(ByVal GroupAddress As String, ByVal Value() As Byte, Optional ByVal Priority As Priority = 3)
+    Friend Sub KNXSendDoubleByte(ByVal GroupAddress As String, ByVal Value() As Byte, Optional ByVal Priority As Priority = Priority.Low)
         Try
             KNXBus.WriteValue(GroupAddress, New GroupValue(Value), Priority)
         Catch ex As Exception
@@ -79,7 +78,7 @@ Partial Module branelorKNX
         End Try
     End Sub
 
-    Friend Sub KNXSendSixBits(ByVal GroupAddress As String, ByVal Value As SixBit, Optional ByVal Priority As Priority = 3)
+    Friend Sub KNXSendSixBits(ByVal GroupAddress As String, ByVal Value As SixBit, Optional ByVal Priority As Priority = Priority.Low)
         Try
             KNXBus.WriteValue(GroupAddress, New GroupValue(Value), Priority)
         Catch ex As Exception
@@ -87,7 +86,7 @@ Partial Module branelorKNX
         End Try
     End Sub
 
-    Friend Sub KNXSendByte(ByVal GroupAddress As String, ByVal Value As Byte, Optional ByVal Priority As Priority = 3)
+    Friend Sub KNXSendByte(ByVal GroupAddress As String, ByVal Value As Byte, Optional ByVal Priority As Priority = Priority.Low)
         Try
             KNXBus.WriteValue(GroupAddress, New GroupValue(Value), Priority)
         Catch ex As Exception
@@ -95,7 +94,7 @@ Partial Module branelorKNX
         End Try
     End Sub
 
-    Friend Sub KNXSend2Bits(ByVal GroupAddress As String, ByVal Value As TwoBit, Optional ByVal Priority As Priority = 3)
+    Friend Sub KNXSend2Bits(ByVal GroupAddress As String, ByVal Value As TwoBit, Optional ByVal Priority As Priority = Priority.Low)
         Try
             KNXBus.WriteValue(GroupAddress, New GroupValue(Value), Priority)
         Catch ex As Exception
@@ -103,7 +102,7 @@ Partial Module branelorKNX
         End Try
     End Sub
 
-    Friend Sub KNXSend4Bits(ByVal GroupAddress As String, ByVal Value As FourBit, Optional ByVal Priority As Priority = 3)
+    Friend Sub KNXSend4Bits(ByVal GroupAddress As String, ByVal Value As FourBit, Optional ByVal Priority As Priority = Priority.Low)
         Try
             KNXBus.WriteValue(GroupAddress, New GroupValue(Value), Priority)
         Catch ex As Exception
@@ -111,7 +110,7 @@ Partial Module branelorKNX
         End Try
     End Sub
 
-    Friend Sub KNXSendBoolean(ByVal GroupAddress As String, ByVal Value As Boolean, Optional ByVal Priority As Priority = 3)
+    Friend Sub KNXSendBoolean(ByVal GroupAddress As String, ByVal Value As Boolean, Optional ByVal Priority As Priority = Priority.Low)
         Try
             KNXBus.WriteValue(GroupAddress, New GroupValue(Value), Priority)
         Catch ex As Exception
@@ -119,7 +118,7 @@ Partial Module branelorKNX
         End Try
     End Sub
 
-    Friend Sub KNXSendThreeOctet(ByVal GroupAddress As String, ByVal Value As Integer, Optional ByVal Priority As Priority = 3)
+    Friend Sub KNXSendThreeOctet(ByVal GroupAddress As String, ByVal Value As Integer, Optional ByVal Priority As Priority = Priority.Low)
         Try
             KNXBus.WriteValue(GroupAddress, New GroupValue(EncodeThreeOctet(Value)), Priority)
         Catch ex As Exception
@@ -127,21 +126,21 @@ Partial Module branelorKNX
         End Try
     End Sub
 
-    Friend Sub KNXSendSixteenOctet(ByVal GroupAddress As String, ByVal Value() As Byte, Optional ByVal Priority As Priority = 3)
+    Friend Sub KNXSendSixteenOctet(ByVal GroupAddress As String, ByVal Value() As Byte, Optional ByVal Priority As Priority = Priority.Low)
         Try
             KNXBus.WriteValue(GroupAddress, New GroupValue(Value), Priority)
         Catch ex As Exception
             WriteLog("branelorKNX ERROR", "Error sending message to KNX bus. Error message: " & ex.Message, 0, False)
         End Try
     End Sub
-    Friend Sub KNXSendFourOctectUnsigned(ByVal GroupAddress As String, ByVal Value As Integer, Optional ByVal Priority As Priority = 3)
+    Friend Sub KNXSendFourOctectUnsigned(ByVal GroupAddress As String, ByVal Value As Integer, Optional ByVal Priority As Priority = Priority.Low)
         Try
             KNXBus.WriteValue(GroupAddress, New GroupValue(EncodeUnsignedFourOctect(Value)), Priority)
         Catch ex As Exception
             WriteLog("branelorKNX ERROR", "Error sending message to KNX bus. Error message: " & ex.Message, 0, False)
         End Try
     End Sub
-    Friend Sub KNXSendFourOctectFloat(ByVal GroupAddress As String, ByVal Value As Double, Optional ByVal Priority As Priority = 3)
+    Friend Sub KNXSendFourOctectFloat(ByVal GroupAddress As String, ByVal Value As Double, Optional ByVal Priority As Priority = Priority.Low)
         Try
             ' The Double is narrowed to Single before it is encoded as a 4-octet float.
             KNXBus.WriteValue(GroupAddress, New GroupValue(EncodeFloatFourOctet(CSng(Value))), Priority)
@@ -163,7 +162,7 @@ Partial Module branelorKNX
                 WriteLog("branelorKNX DEBUG", "GroupAddress for Read exists, sending Read on KNX bus", 3, False)
                 ' Any exception from the read or from updating the device ends in the Catch and
                 ' returns ErrorContacting.
-                Dim GroupValue As GroupValue = KNXBus.ReadValue(KNXGroupAddress, Knx.Bus.Common.Priority.Low, 500)
+                Dim GroupValue As GroupValue = KNXBus.ReadValue(KNXGroupAddress, Priority.Low, 500)
                 UpdateHSDevice(GroupValue, KNXGroupAddress, DecodedValue)
                 WriteLog("branelorKNX DEBUG", "Bus returned: " & DecodedValue.ToString, 3, False)
             Catch e As Exception
@@ -193,7 +192,7 @@ Partial Module branelorKNX
             Case 4001, 4002 'single character (key code)
                 ' Asc reads only the first character. An empty text sends 0, as DPT 16 pads with
                 ' zero bytes.
-                KNXSendByte(GroupAddress, IntegerToByte(If(Value = "", 0, Asc(Value))), 3)
+                KNXSendByte(GroupAddress, IntegerToByte(If(Value = "", 0, Asc(Value))), Priority.Low)
             Case 16000, 16001 'max 14 characters
                 ' The array has the 14 elements of a DPT 16 telegram. Longer text is cut to 14
                 ' characters and shorter text is padded with zero bytes.
@@ -205,7 +204,7 @@ Partial Module branelorKNX
                         ByteTextArray(ix) = 0
                     End If
                 Next
-                KNXSendSixteenOctet(GroupAddress, ByteTextArray, 3)
+                KNXSendSixteenOctet(GroupAddress, ByteTextArray, Priority.Low)
             Case Else
                 WriteLog("branelorKNX ERROR", "Encode Text function not defined for DPT " & DPT, 0, False)
         End Select
@@ -222,56 +221,56 @@ Partial Module branelorKNX
                 1100
                 ' Only the value -11001 sends true. Every other value, including 0 and 1, sends
                 ' false for all the DPT 1 types listed above.
-                KNXSendBoolean(GroupAddress, Value = enumActions.Binary_On, 3)
+                KNXSendBoolean(GroupAddress, Value = enumActions.Binary_On, Priority.Low)
 
             Case enumDataPointTypes.Switch_Control, enumDataPointTypes.Boolean_Control, _
                  enumDataPointTypes.Enable_Control, enumDataPointTypes.Ramp_Control, _
                  enumDataPointTypes.Alarm_Control, enumDataPointTypes.Binary_Control, _
                  enumDataPointTypes.Step_Control
-                KNXSend2Bits(GroupAddress, EncodeControl(Value), 3)
+                KNXSend2Bits(GroupAddress, EncodeControl(Value), Priority.Low)
 
             Case enumDataPointTypes.Dimming_Step, 3008
-                KNXSend4Bits(GroupAddress, EncodeStep(Value), 3)
+                KNXSend4Bits(GroupAddress, EncodeStep(Value), Priority.Low)
 
             Case enumDataPointTypes.OneOctet_Scale100
                 ' This maps a percentage onto 0–255. For example, 50 becomes 127.5, which rounds
                 ' to even as 128. Above 100 the result wraps because IntegerToByte masks it: 101
                 ' becomes 258, which is sent as 2.
-                KNXSendByte(GroupAddress, IntegerToByte(Value / 100 * 255), 3)
+                KNXSendByte(GroupAddress, IntegerToByte(Value / 100 * 255), Priority.Low)
 
             Case enumDataPointTypes.OneOctet_Scale255 'scaling 0 to 100%
-                KNXSendByte(GroupAddress, IntegerToByte(Value), 3)
+                KNXSendByte(GroupAddress, IntegerToByte(Value), Priority.Low)
 
             Case enumDataPointTypes.OneOctet_Scale360 'scaling 0 to 360
                 ' This maps degrees onto 0–255. For example, 180 becomes 128 and 360 becomes 255.
-                KNXSendByte(GroupAddress, IntegerToByte(Value / 360 * 255), 3)
+                KNXSendByte(GroupAddress, IntegerToByte(Value / 360 * 255), Priority.Low)
 
             Case enumDataPointTypes.OneOctet_Unscaled, enumDataPointTypes.OneOctet_Tariff
                 ' The raw value is sent and only its low 8 bits survive, so 300 is sent as 44.
-                KNXSendByte(GroupAddress, IntegerToByte(Value), 3)
+                KNXSendByte(GroupAddress, IntegerToByte(Value), Priority.Low)
 
             Case 6001, 6010, 6020
-                KNXSendByte(GroupAddress, IntegerToByte(Value), 3)
+                KNXSendByte(GroupAddress, IntegerToByte(Value), Priority.Low)
 
             ' Both ends are inclusive, so DPTs 7001 through 7013 are covered.
             Case 7001 To 7013
-                KNXSendDoubleByte(GroupAddress, IntegerToTwoBytes(Value), 3)
+                KNXSendDoubleByte(GroupAddress, IntegerToTwoBytes(Value), Priority.Low)
 
             Case 8001 To 8011
-                KNXSendDoubleByte(GroupAddress, IntegerToTwoBytes(Value), 3)
+                KNXSendDoubleByte(GroupAddress, IntegerToTwoBytes(Value), Priority.Low)
 
             Case enumDataPointTypes.TwoOctet_Value_Temp, enumDataPointTypes.TwoOctet_Value_TempD, enumDataPointTypes.TwoOctet_Value_TempA, enumDataPointTypes.TwoOctet_Value_Lux, enumDataPointTypes.TwoOctet_Value_WindSpeed, _
                 enumDataPointTypes.TwoOctet_Value_Pressure, enumDataPointTypes.TwoOctet_Value_Humidity, enumDataPointTypes.TwoOctet_Value_AirQuality, enumDataPointTypes.TwoOctet_Value_Volt, _
                 enumDataPointTypes.TwoOctet_Value_Current, enumDataPointTypes.TwoOctet_Value_PowerDensity, enumDataPointTypes.TwoOctet_Value_KelvinPercent, enumDataPointTypes.TwoOctet_Value_Power, enumDataPointTypes.TwoOctet_Value_VolumeFlow, _
                 enumDataPointTypes.TwoOctet_Value_Rain, enumDataPointTypes.TwoOctet_Value_TempF, enumDataPointTypes.TwoOctet_Value_WindSpeedKMH 'not an enumerated type, but all represented as bytes
-                KNXSendDoubleByte(GroupAddress, EncodeDecode.KNXMantissaEncode(Value), 3)
+                KNXSendDoubleByte(GroupAddress, EncodeDecode.KNXMantissaEncode(Value), Priority.Low)
 
             Case enumDataPointTypes.FourOctet_Unsigned
-                KNXSendFourOctectUnsigned(GroupAddress, Value, 3)
+                KNXSendFourOctectUnsigned(GroupAddress, Value, Priority.Low)
 
             Case enumDataPointTypes.FourOctet_Signed, enumDataPointTypes.FourOctet_ActiveEnergy To enumDataPointTypes.FourOctet_ReactiveEnergyKVARH
                 ' KNXSendDoubleByte writes whatever bytes it is given, here all four.
-                KNXSendDoubleByte(GroupAddress, EncodeSignedFourOctect(Value), 3)
+                KNXSendDoubleByte(GroupAddress, EncodeSignedFourOctect(Value), Priority.Low)
 
             Case enumDataPointTypes.ThreeOctet_Time_Of_Day
                 ' Value is seconds since midnight. For example, 45296 gives 12 h, 34 min and 56 s.
@@ -287,7 +286,7 @@ Partial Module branelorKNX
                 ' Bits 0–4 hold the hour, bits 5–7 the day, bits 8–15 the minutes and bits 16–23
                 ' the seconds, before EncodeThreeOctet.
                 Dim KNXtime As Integer = (Seconds << 16) + (Minutes << 8) + (DayOfWeek << 5) + Hours
-                KNXSendThreeOctet(GroupAddress, KNXtime, 3)
+                KNXSendThreeOctet(GroupAddress, KNXtime, Priority.Low)
 
             Case enumDataPointTypes.ThreeOctet_Date
                 ' Value counts days from 1 January of year 1.
@@ -304,19 +303,19 @@ Partial Module branelorKNX
                 End If
                 ' The year goes in bits 16–23, the month in bits 8–15 and the day in bits 0–7.
                 Dim KNXdate As Integer = (KNXyear << 16) + (KNXmonth << 8) + KNXday
-                KNXSendThreeOctet(GroupAddress, KNXdate, 3)
+                KNXSendThreeOctet(GroupAddress, KNXdate, Priority.Low)
 
             Case enumDataPointTypes.FourOctet_Float_Value_Acceleration To enumDataPointTypes.FourOctet_Float_Value_Work
-                KNXSendFourOctectFloat(GroupAddress, CSng(Value), 3)
+                KNXSendFourOctectFloat(GroupAddress, CSng(Value), Priority.Low)
 
             Case enumDataPointTypes.OneOctet_Building_Mode
-                KNXSendByte(GroupAddress, EncodeBuildingMode(Value), 3)
+                KNXSendByte(GroupAddress, EncodeBuildingMode(Value), Priority.Low)
 
             Case enumDataPointTypes.OneOctet_Occupancy_Mode
-                KNXSendByte(GroupAddress, EncodeOccupancyMode(Value), 3)
+                KNXSendByte(GroupAddress, EncodeOccupancyMode(Value), Priority.Low)
 
             Case enumDataPointTypes.OneOctet_HVAC_Mode
-                KNXSendByte(GroupAddress, EncodeHVACMode(Value), 3)
+                KNXSendByte(GroupAddress, EncodeHVACMode(Value), Priority.Low)
 
             Case Else
                 WriteLog("branelorKNX ERROR", "Encode function not defined for DPT " & DPT, 0, False)
