@@ -127,9 +127,9 @@ Partial Module branelorKNX
                 Dim RootFound As Boolean = False
                 dvlist = hs.GetRefsByInterface(IFACE_NAME, False)
                 For Each dv As Integer In dvlist
-                    Dim dvname As TypeInfo = hs.GetPropertyByRef(dv, EProperty.DeviceType)
+                    Dim dvType As TypeInfo = hs.GetPropertyByRef(dv, EProperty.DeviceType)
 
-                    If dvname.SubTypeDescription = NewRootIntf Then
+                    If dvType.SubTypeDescription = NewRootIntf Then
                         If hs.IsRefDevice(dv) = False Then
                             RootFound = True
                             _CurrentKNXRoot = dv
@@ -273,11 +273,11 @@ Partial Module branelorKNX
 
         Dim sAddress As String = ""
         Try
-            Dim j As String = (My.Application.Info.DirectoryPath)
+            Dim sDirectoryPath As String = My.Application.Info.DirectoryPath
 
             'for some reason my.application.info.directorypath is returing a forward slash even though
             'I'm dealing in Windows. Custom coding around instr issue with vb6
-            If InStr(j, "\") = 0 Then
+            If InStr(sDirectoryPath, "\") = 0 Then
                 slash = "/"
             Else
                 slash = "\"

@@ -375,13 +375,13 @@ Public Class plugin
                         ElseIf ControlValue = enumActions.Binary_Toggle Then
                             ' For a toggle, a current value of 0 or -11002 sends On, and anything
                             ' else sends Off.
-                            Dim dv = CInt(hs.GetPropertyByRef(device_ref, EProperty.Value))
-                            If dv = 0 OrElse dv = enumActions.Binary_Off Then
-                                dv = enumActions.Binary_On
+                            Dim NewVal = CInt(hs.GetPropertyByRef(device_ref, EProperty.Value))
+                            If NewVal = 0 OrElse NewVal = enumActions.Binary_Off Then
+                                NewVal = enumActions.Binary_On
                             Else
-                                dv = enumActions.Binary_Off
+                                NewVal = enumActions.Binary_Off
                             End If
-                            branelorKNX.EncodeAndSend(GroupAddress, dv, dpt)
+                            branelorKNX.EncodeAndSend(GroupAddress, NewVal, dpt)
                             Return
                         End If
                     Case enumDataPointTypes.Switch_Control, enumDataPointTypes.Boolean_Control, enumDataPointTypes.Enable_Control,
