@@ -18,7 +18,7 @@ Partial Module branelorKNX
     ''' </summary>
     Friend Function CheckKNXBusConnection() As Boolean
         ' The status device's current value is read first so it is only rewritten when it changes.
-        ' The status value 1 is never written over a Connecting or Disconnecting status.
+        ' ConnectionLost (1) is never written over a Connecting or Disconnecting status.
         Dim AlreadyReportedConnectionStatus As BusConnectionStatus = CInt(hs.GetPropertyByRef(_CurrentKNXRoot, EProperty.Value))
 
         If KNXBusTunnel = True Then
@@ -30,33 +30,33 @@ Partial Module branelorKNX
                     If KNXBus.IsConnected = False Then
                         WriteLog("branelorKNX ERROR", "KNX Bus connection was broken and could not be re-established.", 0, False)
                         If AlreadyReportedConnectionStatus <> BusConnectionStatus.Connecting AndAlso AlreadyReportedConnectionStatus <> BusConnectionStatus.Disconnecting Then
-                            hs.UpdateFeatureValueByRef(_CurrentKNXRoot, 1)
+                            hs.UpdateFeatureValueByRef(_CurrentKNXRoot, BusConnectionStatus.ConnectionLost)
                         End If
                         Return False
                     Else
-                        If AlreadyReportedConnectionStatus <> 0 Then
-                            hs.UpdateFeatureValueByRef(_CurrentKNXRoot, 0)
+                        If AlreadyReportedConnectionStatus <> BusConnectionStatus.Connected Then
+                            hs.UpdateFeatureValueByRef(_CurrentKNXRoot, BusConnectionStatus.Connected)
                         End If
                         Return True
                     End If
                 Else
                     If AlreadyReportedConnectionStatus <> BusConnectionStatus.Connecting AndAlso AlreadyReportedConnectionStatus <> BusConnectionStatus.Disconnecting Then
-                        hs.UpdateFeatureValueByRef(_CurrentKNXRoot, 1)
+                        hs.UpdateFeatureValueByRef(_CurrentKNXRoot, BusConnectionStatus.ConnectionLost)
                     End If
                 End If
             Else
-                If AlreadyReportedConnectionStatus <> 0 Then
-                    hs.UpdateFeatureValueByRef(_CurrentKNXRoot, 0)
+                If AlreadyReportedConnectionStatus <> BusConnectionStatus.Connected Then
+                    hs.UpdateFeatureValueByRef(_CurrentKNXRoot, BusConnectionStatus.Connected)
                 End If
             End If
         Else
             If KNXBus.IsConnected = True Then
-                If AlreadyReportedConnectionStatus <> 0 Then
-                    hs.UpdateFeatureValueByRef(_CurrentKNXRoot, 0)
+                If AlreadyReportedConnectionStatus <> BusConnectionStatus.Connected Then
+                    hs.UpdateFeatureValueByRef(_CurrentKNXRoot, BusConnectionStatus.Connected)
                 End If
             Else
                 If AlreadyReportedConnectionStatus <> BusConnectionStatus.Connecting AndAlso AlreadyReportedConnectionStatus <> BusConnectionStatus.Disconnecting Then
-                    hs.UpdateFeatureValueByRef(_CurrentKNXRoot, 1)
+                    hs.UpdateFeatureValueByRef(_CurrentKNXRoot, BusConnectionStatus.ConnectionLost)
                 End If
             End If
         End If
